@@ -76,6 +76,15 @@ Partial Public Class Converter
 
     End Structure
 
+    ''' <summary>
+    ''' Product type held in m_SourcePrdType / m_TargetPrdType: 1 for the web makers, 2 for the
+    ''' report makers (DBAPP has a type of its own, 3).
+    ''' </summary>
+    Private Enum TargetProductType
+        Web = 1
+        Mobile = 2
+    End Enum
+
     Public Class AGProperty
         Public Id As String
         Public Type As String

@@ -12,21 +12,11 @@ Namespace pelleno.DraraRel
         '
         '*** Global variables ***
         '
-        Dim ewPrpDefaultValue As String
         ''' <summary>
         ''' Main project document being converted; it is reassigned on every ConvertXml call and
         ''' cleared to Nothing once the file is saved or the conversion fails.
         ''' </summary>
         Dim oXmlDoc As System.Xml.XmlDocument
-        ''' <summary>
-        ''' Backing field for oCodeBase; it stays Nothing until the property getter first runs.
-        ''' </summary>
-        Dim _oCodeBase As XmlDocument
-        ''' <summary>
-        ''' Cleared by ConvertProject before each conversion, so a value left by an earlier call on
-        ''' the same instance does not carry over.
-        ''' </summary>
-        Dim bCodeBaseLoaded As Boolean
         Dim oXmlRoot As System.Xml.XmlElement
         Dim oXmlNode As System.Xml.XmlNode
         ''' <summary>
@@ -46,66 +36,30 @@ Namespace pelleno.DraraRel
         ''' it is converted, otherwise oXmlDoc.
         ''' </summary>
         Dim currentXmlDoc As XmlDocument
-        Dim m_SourceProduct As String
-        Dim m_SourceLogo As String
         Dim m_SourceName As String
         Dim m_SourceIntName As String
         Dim m_TargetName As String
         Dim m_TargetIntName As String
         Dim m_SourceMjVer As Integer
         Dim m_SourceMnVer As Integer
-        Dim m_SourceVersion As String
-        Dim m_SourceIntVer As Integer
-        Dim m_SourcePrdType As Integer
         Dim m_SourceLangType As Integer
-        Dim m_TargetIntVer As Integer
-        Dim m_TargetPrdType As Integer
-        Dim m_TargetLangType As Integer
-        Dim m_AllowUpgrade As Boolean
-        Dim m_UpgradeRequired As Boolean
         Dim m_OutFile As String
         Dim m_OutExt As String
-        Dim m_NodeType As String
-        Dim m_CurTable As String
-        Dim m_CurField As String
         '
-        Dim m_FirstCombo As String()
-        Dim m_SecondCombo As String()
-        Private m_TargetProduct As String
-        Private m_TargetLogo As String
-        Dim m_TargetVersion As String
         Dim m_TargetMjVer As Integer
         Dim m_TargetMnVer As Integer
-        Dim m_ErrorMessage As String
-        Dim p_prodname As String
-        Dim p_ver As String
-        Dim p_DefaultDateFormat As String
         '
         '*** Array of product versions ***
         '
-        Dim m_ProdVer() As ewProductVersion
         '
         '*** Array of Property specification ***
         '
-        Dim m_PrpSpec() As ewPropertySpec
         '
         '*** AppGen properties (15.0.7) ***
         '
-        Dim ImportReportProject As String
-        ''' <summary>
-        ''' These settings are read from the main project's properties before any branching, and
-        ''' each one only takes effect when it equals "1" (or, for the folder, is combined with
-        ''' Destination).
-        ''' </summary>
-        Dim RemoveGanttCharts As String
-        Dim Convert3dCharts As String
-        Dim RemoveUnsupportedReports As String
-        Dim UpdateReportProject As String
-        Dim ReportProjectFolder As String
         '
         '*** Master-detail support (15.7.0) ***
         '
-        Dim m_MasterDetails() As AGMasterDetail
         ''' <summary>
         ''' Reset to 0 together with m_MasterDetails at the start of every ConvertXml, so entries
         ''' never carry over between conversions.

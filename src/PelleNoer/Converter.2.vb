@@ -9,7 +9,7 @@ Imports System.Windows.Forms
 Imports System.Xml
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 Partial Public Class Converter
 
     ' Process Database node

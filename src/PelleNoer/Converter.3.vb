@@ -8,7 +8,7 @@ Imports Newtonsoft.Json
 
 #End Region
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 
     Partial Public Class Converter
 

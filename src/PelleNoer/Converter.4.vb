@@ -5,14 +5,16 @@ Imports System.Text
 Imports Microsoft.Win32
 Imports Newtonsoft.Json
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 Partial Public Class Converter
 
 #Region "Class Variables"
 
     Private ewPrpDefaultValue As String = ""
+    ''' <summary>
+    ''' Backing field for oCodeBase; it stays Nothing until the property getter first runs.
+    ''' </summary>
     Private _oCodeBase As XmlDocument = Nothing
-    Private currentXmlDoc As XmlDocument
 
     Private m_SourceProduct As String = ""               'Source product
     Private m_SourceLogo As String = ""               'Source product
@@ -41,6 +43,11 @@ Partial Public Class Converter
     Private m_ProdVer() As ewProductVersion = Nothing    'Product version array
     Private m_PrpSpec() As ewPropertySpec = Nothing    'Property specification array
     Private ImportReportProject As String = "0"
+    ''' <summary>
+    ''' These settings are read from the main project's properties before any branching, and
+    ''' each one only takes effect when it equals "1" (or, for the folder, is combined with
+    ''' Destination).
+    ''' </summary>
     Private RemoveGanttCharts As String = "0"
     Private Convert3dCharts As String = "0"
     Private RemoveUnsupportedReports As String = "0"
@@ -51,7 +58,6 @@ Partial Public Class Converter
     ''' ProcessMasterDetail reads entries 1 to that count.
     ''' </summary>
     Private m_MasterDetails() As AGMasterDetail = Nothing
-    Private m_MasterDetailCount As Integer
 #End Region
 
 #Region "Property Helper Functions"
@@ -80,7 +86,7 @@ Partial Public Class Converter
                             Dim properties = JsonConvert.DeserializeObject(Of List(Of AGProperty))(jsonProperties)
                             ' Under Option Compare Text the = in this lambda ignores case, and
                             ' Find returns the first match only.
-                            Dim [property] = properties.Find(Function(p) p.Name = Name)
+                            Dim [property] = properties.Find(Function(p) p.Id = Name)
                             If [property] IsNot Nothing Then
                                 ' Convert.ToString turns a property whose Value is Nothing into an
                                 ' empty string, so a null value and a missing one look the same to
@@ -113,7 +119,7 @@ Partial Public Class Converter
                         If prpNode.Name.ToLower() = "properties" Then
                             Dim jsonProperties = CType(prpNode.FirstChild, XmlCDataSection).Data
                             Dim properties = JsonConvert.DeserializeObject(Of List(Of AGProperty))(jsonProperties)
-                            Dim [property] = properties.Find(Function(p) p.Name = Name)
+                            Dim [property] = properties.Find(Function(p) p.Id = Name)
                             If [property] IsNot Nothing Then
                                 ' Only the first property with that name is removed; any later
                                 ' duplicates stay in the list.

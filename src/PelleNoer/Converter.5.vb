@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.Xml
 Imports Newtonsoft.Json
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
     Partial Public Class Converter
 
         ''' <summary>

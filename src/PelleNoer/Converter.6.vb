@@ -5,7 +5,7 @@ Imports System.Data.SqlClient
 Imports System.Xml
 Imports Newtonsoft.Json
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 
 Partial Public Class Converter
 

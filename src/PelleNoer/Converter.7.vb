@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Xml
 Imports System.Text.RegularExpressions
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 Partial Public Class Converter
 
     ''' <summary>

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 Partial Public Class Converter
 
     ''' <summary>

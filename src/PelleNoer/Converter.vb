@@ -12,7 +12,7 @@ Imports Microsoft.Win32
 Imports pelleno.Parser.MultilineLambdaParser
 Imports pelleno.Parser.StatementLambdaParser
 
-Namespace pelleno.PelleNoer
+Namespace pelleno.DraraRel
 
     Partial Public Class Converter
 
