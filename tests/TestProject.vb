@@ -22,4 +22,15 @@ Public Module TestProject
         oDoc.Load(sOutFile)
         Return oDoc
     End Function
+
+    ''' <summary>Writes a host setting under HKCU Software\prodname\ver\section (Mono's file registry).</summary>
+    Public Sub SetRegistry(sProdVer As String, sSection As String, sName As String, sValue As String)
+        Using oKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\" & sProdVer & "\" & sSection)
+            oKey.SetValue(sName, sValue)
+        End Using
+    End Sub
+
+    Public Sub ClearRegistry(sProdVer As String)
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\" & sProdVer, False)
+    End Sub
 End Module

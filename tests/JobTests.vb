@@ -1,0 +1,56 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>Product type, language, DBAPP and host-setting conversions, as the host runs them.</summary>
+Public Class JobTests
+    ' Job 2: web to report; a non-custom REPORT table becomes a summary report.
+    <Fact>
+    Public Sub WebToReportMakesSummaryReports()
+        Dim oDoc = Convert("<Project Product=""PHPMaker"" Version=""16.0""><Database><Table TblName=""r"" TblType=""REPORT"" TblReportType=""crosstab""/></Database></Project>", "pmp", "PHR", "12.0")
+        Assert.Equal("PHPReportMaker", oDoc.DocumentElement.GetAttribute("Product"))
+        Assert.Equal("summary", CType(oDoc.SelectSingleNode("//Table"), Xml.XmlElement).GetAttribute("TblReportType"))
+    End Sub
+
+    ' Jobs 3, 6 and 8: PHP to ASP.NET with the host's Template, extension folder and code base.
+    <Fact>
+    Public Sub LanguageConversionUsesHostSettings()
+        Dim sDir = Path.GetDirectoryName(WriteProject("<CodeBase><Code ScriptType=""Server"" CodeType=""addon"" Name=""Global Code"" Language=""C#""><![CDATA[// base]]></Code></CodeBase>", "xml"))
+        File.WriteAllText(Path.Combine(sDir, "kept.xml"), "<Extension/>")
+        SetRegistry("ASPNETMaker\17.0", "Settings\Project", "Template", "web.zip")
+        SetRegistry("ASPNETMaker\17.0", "Settings\General", "CodeBase", Path.Combine(sDir, "project.xml"))
+        SetRegistry("ASPNETMaker\17.0", "Extensions", "SourceFolder", sDir)
+        Try
+            Dim oConverter As New pelleno.DraraRel.Converter()
+            Dim sOutFile = oConverter.ConvertProject(WriteProject(
+                "<Project Product=""PHPMaker"" Version=""16.0""><Database DBType=""MySQL"" DBName=""shop"" DBHost=""db1"" DBUID=""u"" DBPwd=""p"" DBConnectionMethod=""DIRECT""/>" &
+                "<Extension Name=""Kept"" XmlFile=""kept.xml""/><Extension Name=""Gone"" XmlFile=""gone.xml""/><Menu MenuUrl=""orders.php""/>" &
+                "<CustomScript ScriptType=""Server"" ScriptCodeType=""addon"" ScriptName=""Global Code"" ScriptL1Key=""""><![CDATA[echo 1;]]></CustomScript></Project>", "pmp"), "ASPX", "17.0")
+            Dim oDoc As New Xml.XmlDocument()
+            oDoc.Load(sOutFile)
+            Assert.Equal("web.zip", oDoc.DocumentElement.GetAttribute("Template"))
+            Assert.Equal("Server=db1;Database=shop;Uid=u;Pwd=p", CType(oDoc.SelectSingleNode("//Database"), Xml.XmlElement).GetAttribute("DBConnstr"))
+            Assert.Equal("orders", CType(oDoc.SelectSingleNode("//Menu"), Xml.XmlElement).GetAttribute("MenuUrl"))
+            Assert.Equal("Kept", CType(oDoc.SelectSingleNode("//Extension"), Xml.XmlElement).GetAttribute("Name"))
+            Assert.Equal(1, oDoc.SelectNodes("//Extension").Count)
+            Dim oScript = CType(oDoc.SelectSingleNode("//CustomScript"), Xml.XmlElement)
+            Assert.Equal("C#", oScript.GetAttribute("ScriptLanguage"))
+            Assert.Equal("// base//*** (Start original codes)" & vbLf & "//*** echo 1;" & vbLf & "//*** (End original codes)" & vbLf, oScript.InnerText)
+            ' Job 8: the public helpers answer for the last target (C#, slash comments).
+            Assert.Equal("// base", oConverter.LoadCodeBase("server", "ADDON", "global code"))
+            Assert.StartsWith("//*** (Start original codes)", oConverter.CommentCodes("x"))
+        Finally
+            ClearRegistry("ASPNETMaker\17.0")
+        End Try
+    End Sub
+
+    ' Job 4: to DBAPP, reports, custom views, link tables, lookup databases, extensions and scripts go.
+    <Fact>
+    Public Sub DbAppDropsWhatItCannotGenerate()
+        Dim oDoc = Convert("<Project Product=""PHPMaker"" Version=""16.0"" AutoBrowseURL=""x""><Database DBType=""MySQL"" DBConnectionMethod=""DIRECT""><Table TblName=""t"" TblType=""TABLE""/><Table TblName=""r"" TblType=""REPORT""/><Table TblName=""v"" TblType=""CUSTOMVIEW""/><Table TblName=""l"" TblType=""LINKTABLE""/></Database>" &
+                           "<LinkDatabase DBID=""lk""/><Extension Name=""e""/><CustomScript ScriptType=""Client""><![CDATA[x]]></CustomScript></Project>", "pmp", "DBAPP", "3.0")
+        Assert.Equal("t", CType(oDoc.SelectSingleNode("//Table"), Xml.XmlElement).GetAttribute("TblName"))
+        Assert.Equal(1, oDoc.SelectNodes("//Table").Count)
+        Assert.Equal(0, oDoc.SelectNodes("/Project/LinkDatabase | /Project/Extension | /Project/CustomScript").Count)
+        Assert.Equal("", oDoc.DocumentElement.GetAttribute("AutoBrowseURL"))
+    End Sub
+End Class
