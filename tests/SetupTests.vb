@@ -9,7 +9,9 @@ Public Class SetupTests
         Dim oConverter As New pelleno.DraraRel.Converter()
         Dim sFile = WriteProject("<Project Product=""PHPMaker"" Version=""9.0"" UseMysqlt=""1""/>", "xml")
         Assert.Equal(Path.ChangeExtension(sFile, "pmp"), oConverter.ConvertProject(sFile, "PHP", "16.0"))
-        Dim oRoot = Convert("<Project Product=""PHPMaker"" Version=""9.0"" UseMysqlt=""1""/>", "pmp", "PHP", "16.0").DocumentElement
+        Dim oDoc As New Xml.XmlDocument()
+        oDoc.Load(Path.ChangeExtension(sFile, "pmp"))
+        Dim oRoot = oDoc.DocumentElement
         Assert.Equal("PHPMaker", oRoot.GetAttribute("Product"))
         Assert.Equal("16.0", oRoot.GetAttribute("Version"))
         Assert.Equal("1", oRoot.GetAttribute("UseADOdb"))
