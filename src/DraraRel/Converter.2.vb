@@ -488,9 +488,9 @@ Namespace pelleno.DraraRel
                     If m_TargetLangType = 3 Then 'convert the table and menu relative aspx pages to components for Angular projects
                         For Each oGrandChildNode As Xml.XmlNode In oChildNode.ChildNodes
                             If oGrandChildNode.Name.ToLower = "extproject" Then
-                                For Each oChildChildNode As Xml.XmlNode In oChildNode.ChildNodes
+                                For Each oChildChildNode As Xml.XmlNode In oGrandChildNode.ChildNodes
                                     If oChildChildNode.Name.ToLower = "extdatabase" Then
-                                        For Each oGrandGrandChildNode As Xml.XmlNode In oChildNode.ChildNodes
+                                        For Each oGrandGrandChildNode As Xml.XmlNode In oChildChildNode.ChildNodes
                                             If oGrandGrandChildNode.Name.ToLower = "exttable" Then
                                                 sTblName = CType(oGrandGrandChildNode, Xml.XmlElement).GetAttribute("TblName")
                                                 'Angular table name shouldn't contain schema name

@@ -965,7 +965,7 @@ Partial Public Class Converter
                             ' the three attribute dictionaries become Attributes. The text is
                             ' matched from CurrentValue onward, so the method name and Field
                             ' parameter are not part of the match.
-                            tStr = tStr.Replace("object CurrentValue, ref string ViewValue, Dictionary<string, string> ViewAttrs, Dictionary<string, string> CellAttrs, ref string HrefValue, Dictionary<string, string> LinkAttrs", "object CurrentValue, ref object ViewValue, Attributes ViewAttrs, Attributes CellAttrs, ref object HrefValue, Attributes LinkAttrs)")
+                            tStr = tStr.Replace("object CurrentValue, ref string ViewValue, Dictionary<string, string> ViewAttrs, Dictionary<string, string> CellAttrs, ref string HrefValue, Dictionary<string, string> LinkAttrs)", "object CurrentValue, ref object ViewValue, Attributes ViewAttrs, Attributes CellAttrs, ref object HrefValue, Attributes LinkAttrs)")
 
                             tStr = Regex.Replace(tStr, "\bItem\b", "item")
                         ElseIf scriptname = "MenuItem_Adding" Then

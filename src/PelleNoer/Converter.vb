@@ -390,13 +390,13 @@ Namespace pelleno.DraraRel
                         SetRegValueToNode(CType(oChildNode, XmlElement), sKey, sKeyValue, sKeyKind)
                     Next
                     For Each oSubChildNode As XmlNode In oChildNode.ChildNodes
-                        If oSubChildNode.Name.ToLowerInvariant() = "thentable" AndAlso Not (oRegKeyTable Is Nothing) Then
+                        If oSubChildNode.Name.ToLowerInvariant() = "table" AndAlso Not (oRegKeyTable Is Nothing) Then
                             For Each sKey As String In oRegKeyTable.GetValueNames()
                                 Dim sKeyValue As Object = oRegKeyTable.GetValue(sKey)
                                 Dim sKeyKind As RegistryValueKind = oRegKeyTable.GetValueKind(sKey)
                                 SetRegValueToNode(CType(oSubChildNode, XmlElement), sKey, sKeyValue, sKeyKind)
                             Next
-                            For Each oTableNode As XmlNode In oChildNode.ChildNodes
+                            For Each oTableNode As XmlNode In oSubChildNode.ChildNodes
                                 If oTableNode.Name.ToLowerInvariant() = "chart" Then
                                     If Not (oRegKeyChart Is Nothing) Then
                                         For Each sKey As String In oRegKeyChart.GetValueNames()
@@ -569,7 +569,7 @@ Namespace pelleno.DraraRel
             If fn = "" Then
                 Return ""
             End If
-            Dim convertmrx()() As String = New String(2)() {New String(9) {"", "UCase", "LCase", "", "Server.HtmlEncode", "Server.UrlEncode", "", "Trim", "LTrim", "RTrim"}, New String(9) {"", "strtoupper", "strtolower", "htmlentities", "htmlspecialchars", "urlencode", "rawurlencode", "trim", "ltrim", "rtrim"}, New String(8) {".ToString()", ".ToUpper()", ".ToLower()", "", "", "", ".Trim()", "", ""}}
+            Dim convertmrx()() As String = New String(2)() {New String(9) {"", "UCase", "LCase", "", "Server.HtmlEncode", "Server.UrlEncode", "", "Trim", "LTrim", "RTrim"}, New String(9) {"", "strtoupper", "strtolower", "htmlentities", "htmlspecialchars", "urlencode", "rawurlencode", "trim", "ltrim", "rtrim"}, New String(9) {".ToString()", ".ToUpper()", ".ToLower()", "", "", "", "", ".Trim()", "", ""}}
             If (src >= 1 And src <= convertmrx.GetUpperBound(0) + 1) And (target >= 1 And target <= convertmrx.GetUpperBound(0) + 1) Then
                 Dim idx As Integer
                 For idx = 0 To convertmrx(src - 1).GetUpperBound(0)
