@@ -424,7 +424,7 @@ Convert_Failed:
             '
             ' Convert attributes
             '
-            If Not ConvertAttributes(oNode, m_NodeType) Then Return False
+            If Not ConvertAttributes(oNode, "project") Then Return False
             '
             ' Convert database tables
             '
