@@ -43,6 +43,19 @@ Public Class JobTests
         End Try
     End Sub
 
+    ' Job 6: ASR from major version 1, an invalid date format becomes the host's DefaultDateFormat.
+    <Fact>
+    Public Sub DefaultDateFormatFromHost()
+        SetRegistry("ASPReportMaker\2.0", "Settings\Project", "DefaultDateFormat", "9")
+        Try
+            Dim oDoc = Convert("<Project Product=""ASPReportMaker"" Version=""1.0"" DefaultDateFormat=""8""><Database><Table TblName=""t""><Field FldName=""d"" FldType=""135"" FldDtFormat=""8""/></Table></Database></Project>", "arp", "ASR", "2.0")
+            Assert.Equal("9", oDoc.DocumentElement.GetAttribute("DefaultDateFormat"))
+            Assert.Equal("9", CType(oDoc.SelectSingleNode("//Field"), Xml.XmlElement).GetAttribute("FldDtFormat"))
+        Finally
+            ClearRegistry("ASPReportMaker\2.0")
+        End Try
+    End Sub
+
     ' Job 4: to DBAPP, reports, custom views, link tables, lookup databases, extensions and scripts go.
     <Fact>
     Public Sub DbAppDropsWhatItCannotGenerate()
