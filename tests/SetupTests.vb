@@ -52,4 +52,41 @@ Public Class SetupTests
         Assert.Equal("", oConverter.ConvertProject(Path.Combine(Path.GetTempPath(), "missing.pmp"), "PHP", "16.0"))
         Assert.StartsWith("Load Project File failed", oConverter.ErrorMessage)
     End Sub
+
+    ' Job 1: steps that remove entries while walking the extensions still visit every entry:
+    ' ASPX v8 (WebImageResize before FCKeditorFileManager), web v11 (HorizontalMenu before
+    ' PHPExcel); a v14 Preview table without PreviewRow gets popover.
+    <Fact>
+    Public Sub ExtensionStepsVisitEveryEntry()
+        Dim oDoc = Convert("<Project Version=""13.0""><Extension Name=""WebImageResize""/><Extension Name=""FCKeditorFileManager""/><Extension Name=""WebImageResize""/></Project>", "agx", "ASPX", "14.3")
+        Assert.Equal(0, oDoc.SelectNodes("//Extension[@Name='WebImageResize']").Count)
+        Assert.Equal(1, oDoc.SelectNodes("//Extension[@Name='FileManager']").Count)
+        oDoc = Convert("<Project Product=""PHPMaker"" Version=""13.0""><Extension Name=""HorizontalMenu""/><Extension Name=""PHPExcel""/></Project>", "pmp", "PHP", "14.0")
+        Assert.Equal("PhpSpreadsheet", CType(oDoc.SelectSingleNode("//Extension"), Xml.XmlElement).GetAttribute("Name"))
+        oDoc = Convert("<Project Product=""PHPMaker"" Version=""16.0""><Extension Name=""Preview"" XmlFile=""preview.xml""><ExtProject><ExtDatabase><ExtTable><Properties><![CDATA[[]]]></Properties></ExtTable></ExtDatabase></ExtProject></Extension></Project>", "pmp", "PHP", "17.0")
+        Assert.Contains("""popover""", oDoc.SelectSingleNode("//ExtTable/Properties").InnerText)
+    End Sub
+
+    ' Job 1: the v12 chart step with an empty chart type, and the removal of charts and tables
+    ' (RemoveUnsupportedReports) whose names hold an apostrophe.
+    <Fact>
+    Public Sub ChartStepHandlesEmptyTypeAndApostrophes()
+        Dim oDoc = Convert("<Project Product=""PHPMaker"" Version=""14.0"" RemoveUnsupportedReports=""1""><Database>" &
+            "<Table TblName=""Bob's"" TblLoaded=""1""><Chart ChartName=""Bob's chart"" ChartType=""5000""/></Table>" &
+            "<Table TblName=""t"" TblLoaded=""1""><Chart ChartName=""c"" ChartType=""""/></Table></Database></Project>", "pmp", "PHP", "15.0")
+        Assert.Equal(0, oDoc.SelectNodes("//Table[@TblName=""Bob's""]").Count)
+    End Sub
+
+    ' Job 1: ASRX v5 merges VB chart bodies into a VB Chart_Rendering whatever script comes last;
+    ' a report v10 step meets a dashboard template script with no text.
+    <Fact>
+    Public Sub ReportScriptStepsKeepLanguageAndEmptyTemplate()
+        Dim oDoc = Convert("<Project Version=""9.0""><Database><Table TblName=""t""/></Database>" &
+            "<CustomScript ScriptType=""Server"" ScriptCodeType=""Table"" ScriptName=""Chart_Rendering"" ScriptL1Key=""t"" ScriptLanguage=""VB""><![CDATA[Public Sub Chart_Rendering(chart As crChart)" & vbLf & "x = 1" & vbLf & "End Sub]]></CustomScript>" &
+            "<CustomScript ScriptType=""Client"" ScriptCodeType=""Global"" ScriptName=""Global Code""><![CDATA[]]></CustomScript></Project>", "nrp", "ASRX", "10.0")
+        Dim oScript = CType(oDoc.SelectSingleNode("//CustomScript[@ScriptName='Chart_Rendering']"), Xml.XmlElement)
+        Assert.Equal("VB", oScript.GetAttribute("ScriptLanguage"))
+        Assert.StartsWith("' Chart Rendering event", oScript.InnerText)
+        Convert("<Project Product=""PHPReportMaker"" Version=""13.0""><CustomScript ScriptType=""Template"" ScriptCodeType=""Table"" ScriptName=""CustomTemplate"" ScriptCtrlID=""dashboard""/></Project>", "prp", "PHR", "14.0")
+    End Sub
 End Class

@@ -31,9 +31,8 @@ Namespace pelleno.DraraRel
             Dim sExtName As String = ""
             Dim s As String
             Dim sValue As String = ""
-            ' Set only when a Popup Calendar entry is renamed, and that happens only for sources
-            ' below version 2. A source at version 2 therefore always reaches the block after the
-            ' pass that appends a JSCalendar entry.
+            ' Set when a Popup Calendar entry is renamed (sources below version 2) or a JSCalendar
+            ' entry is already there, so the block after the pass appends no second one.
             Dim bJSCalendarExists As Boolean = False
             Dim oNewNode As XmlElement
 
@@ -46,6 +45,7 @@ Namespace pelleno.DraraRel
                     s = oChildNode.Name.ToLower
                     If s = "extension" Then
                         sExtName = CType(oChildNode, XmlElement).GetAttribute("Name")
+                        If sExtName = "JSCalendar" Then bJSCalendarExists = True
                         'change extension names
                         If m_SourceIntVer < 2 Then
 
@@ -154,7 +154,7 @@ Namespace pelleno.DraraRel
                 Next
                 ' After the pass, an enabled JSCalendar entry with its template and definition
                 ' file is appended to oXmlRoot whenever no Popup Calendar entry was renamed in the
-                ' pass.
+                ' pass and no JSCalendar entry was found.
                 If Not bJSCalendarExists Then
                     'create new extension (Popup Calendar)
                     Dim oNewExtNode As XmlElement
@@ -566,7 +566,8 @@ Namespace pelleno.DraraRel
                 ' For ASPX and ASRX targets, WebImageResize entries are removed and
                 ' FCKeditorFileManager is renamed FileManager in the same pass. Only the Name
                 ' changes here; the version 12 step also sets the template and definition file.
-                For Each oChildNode As XmlNode In oNode.ChildNodes
+                ' The children are walked from a copy, so a removal does not end the pass.
+                For Each oChildNode As XmlNode In oNode.ChildNodes.Cast(Of XmlNode)().ToList()
                     s = oChildNode.Name.ToLower
                     If s = "extension" Then
                         sExtName = CType(oChildNode, XmlElement).GetAttribute("Name")
@@ -660,7 +661,9 @@ Namespace pelleno.DraraRel
                 ' HorizontalMenu, matched ignoring case, is always removed; when it was enabled,
                 ' its settings are moved onto the project first. PHPExcel entries, also matched
                 ' ignoring case, become PhpSpreadsheet with a new template and definition file.
-                For Each oChildNode As XmlNode In oNode.ChildNodes
+                ' The children are walked from a copy, so removing HorizontalMenu does not end the
+                ' pass.
+                For Each oChildNode As XmlNode In oNode.ChildNodes.Cast(Of XmlNode)().ToList()
                     s = oChildNode.Name.ToLower
                     If s = "extension" Then
                         sExtName = CType(oChildNode, XmlElement).GetAttribute("Name")
@@ -1059,13 +1062,12 @@ Namespace pelleno.DraraRel
                                                             Dim preview As AGProperty = props.Find(Function(x) x.Id = "PreviewRow")
                                                             ' Each table gets a Type property derived from its
                                                             ' PreviewRow property: value 1 gives row and
-                                                            ' anything else gives popover. A PreviewRow property
-                                                            ' must be in the list, since its Value is read
-                                                            ' without a check.
+                                                            ' anything else, a missing PreviewRow included, gives
+                                                            ' popover.
                                                             Dim type = New AGProperty
                                                             type.Id = "Type"
                                                             type.Type = "String"
-                                                            type.Value = If(preview.Value.ToString() = "1", "row", "popover")
+                                                            type.Value = If(preview?.Value?.ToString() = "1", "row", "popover")
                                                             props.Add(type)
 
                                                             propsText = JsonConvert.SerializeObject(props)
@@ -1128,8 +1130,9 @@ Namespace pelleno.DraraRel
                 ' removed. The comparison is case-sensitive and the first entry in document order
                 ' is kept. SelectNodes searches from the document root, and each duplicate must be
                 ' a direct child of oNode for RemoveChild to accept it.
+                ' The matches are copied into a List first, so the removals do not end the walk.
                 Dim extNames As New List(Of String)
-                For Each extension1 As XmlNode In extensions
+                For Each extension1 As XmlNode In extensions.Cast(Of XmlNode)().ToList()
                     Dim name As String = CType(extension1, XmlElement).GetAttribute("Name")
                     If extNames.Contains(name) Then
                         oNode.RemoveChild(extension1)

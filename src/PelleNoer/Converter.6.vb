@@ -68,7 +68,7 @@ Partial Public Class Converter
 													' digit is 1 to 4, it is neither 4111 nor 4141, and
 													' its second digit is not 1. So "5000" and "2100"
 													' are queued, while "2030" stays.
-													Dim true3dChartType As Boolean? = baseChartValid And Array.IndexOf(_3dcharts, chartType.Substring(0, 1)) >= 0
+													Dim true3dChartType As Boolean? = baseChartValid AndAlso Array.IndexOf(_3dcharts, chartType.Substring(0, 1)) >= 0
 													Dim pseudo3dPieChart As Boolean? = true3dChartType And chartType <> "4111"
 													Dim realty3dPieChart As Boolean? = pseudo3dPieChart And chartType <> "4141"
 													If realty3dPieChart AndAlso chartType.Substring(1, 1) <> "1" Then
@@ -85,9 +85,9 @@ Partial Public Class Converter
 									Next
 									' Removal happens only after the ChildNodes loop, so the node
 									' list is not changed while it is being enumerated; each chart
-									' is found again by its ChartName.
+									' is found again by its ChartName, quoted with " when the name holds an apostrophe.
 									For Each detail In removelist
-										Dim chartToRemove As XmlNode = tbl.SelectSingleNode("Chart[@ChartName='" & detail & "']")
+										Dim chartToRemove As XmlNode = tbl.SelectSingleNode("Chart[@ChartName=" & If(detail.Contains("'"), """" & detail & """", "'" & detail & "'") & "]")
 										tbl.RemoveChild(chartToRemove)
 									Next
 									If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 12 And m_TargetIntVer >= 12 Then
@@ -101,9 +101,9 @@ Partial Public Class Converter
 						End Select
 					Next
 					' Tables are removed once every Table child has been visited, again by looking
-					' each one up by its TblName.
+					' each one up by its TblName, quoted with " when the name holds an apostrophe.
 					For Each detail In tbllist
-						Dim tblnode As XmlNode = objNode.SelectSingleNode("Table[@TblName='" & detail & "']")
+						Dim tblnode As XmlNode = objNode.SelectSingleNode("Table[@TblName=" & If(detail.Contains("'"), """" & detail & """", "'" & detail & "'") & "]")
 						objNode.RemoveChild(tblnode)
 					Next
 			End Select

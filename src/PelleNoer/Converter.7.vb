@@ -17,9 +17,10 @@ Partial Public Class Converter
     Private Sub ProcessEvents(ByRef ProjNode As XmlElement)
         Dim tStr As String
         ' LangStr is shared by the passes rather than scoped to one node. After the version 5 loop
-        ' it still holds the ScriptLanguage of the last CustomScript visited. That value picks VB
-        ' or C# for the generated ASRX chart nodes further down.
+        ' it still holds the ScriptLanguage of the last CustomScript visited. The generated ASRX
+        ' chart nodes take the language of the table scripts merged into them (ChartLangStr).
         Dim LangStr As String = ""
+        Dim ChartLangStr As String = ""
 
         ' Remove all CustomScript nodes when upgrading a DBAPP project to version 2
         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetIntVer >= 2 And m_TargetProduct = "DBAPP" Then
@@ -514,6 +515,7 @@ Partial Public Class Converter
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             tL1Key = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
+                            ChartLangStr = LangStr
 
                             ' VB bodies are cut like ASR, from the first ")" to the last "End
                             ' Sub". C# bodies are cut like PHR, between the first "{" and the last
@@ -655,11 +657,11 @@ Partial Public Class Converter
                 If Not String.IsNullOrEmpty(cbStr) Then
                     Dim newnode As XmlElement
                     newnode = currentXmlDoc.CreateElement("CustomScript")
-                    ' The language of the generated ASRX node follows LangStr, which is the
-                    ' ScriptLanguage of the last CustomScript visited in the loop. It is not
-                    ' necessarily the language of the merged scripts. VB is chosen when LangStr
+                    ' The language of the generated ASRX node follows ChartLangStr, the
+                    ' ScriptLanguage of the last table server script visited in the loop, so it
+                    ' is the language of the merged scripts. VB is chosen when ChartLangStr
                     ' equals "VB" in any case, and C# otherwise.
-                    If LangStr = "VB" Then
+                    If ChartLangStr = "VB" Then
                         SaveAttribute(newnode, "ScriptLanguage", "VB")
                         ' The VB signature takes the chart as crChart, so the pasted bodies can
                         ' keep referring to chart.
@@ -689,9 +691,8 @@ Partial Public Class Converter
                 If caStr <> "" Then
                     Dim newnode As XmlElement
                     newnode = currentXmlDoc.CreateElement("CustomScript")
-                    ' The same last-visited-language rule decides the form of the Chart_Rendered
-                    ' node.
-                    If LangStr = "VB" Then
+                    ' The same language rule decides the form of the Chart_Rendered node.
+                    If ChartLangStr = "VB" Then
                         SaveAttribute(newnode, "ScriptLanguage", "VB")
                         ' Chart_Rendered adds chartxml ByRef after the chart parameter.
                         caStr = "' Chart Rendered event" & System.Environment.NewLine &
@@ -778,7 +779,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Under Option Compare Text these ScriptType tests ignore case. The matching
                     ' ConvertAspNet helper takes the script and the target product and returns new
@@ -977,8 +978,8 @@ Partial Public Class Converter
                         End If
                     End If
 
-                    ' Every CustomScript visited is written back, changed or not.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    ' Every CustomScript visited that has a text node is written back, changed or not.
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -994,7 +995,7 @@ Partial Public Class Converter
                 Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                 Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                 Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                tStr = tNode.ChildNodes(0).InnerText
+                tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                 If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetProduct = "PHP" Or m_TargetProduct = "PHR") Then
                     If scripttype = "Server" Then
@@ -1190,9 +1191,9 @@ Partial Public Class Converter
                     End If
                 End If
 
-                ' Every CustomScript is written back on every run, even when none of the gated
-                ' blocks ran.
-                tNode.ChildNodes(0).InnerText = tStr
+                ' Every CustomScript with a text node is written back on every run, even when none
+                ' of the gated blocks ran; an empty element is read as "" and left as it is.
+                If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
             End If
         Next
 
@@ -1208,7 +1209,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     If m_TargetProduct = "ASPX" Then
                         If scriptname = "Menu_Rendering" Then
@@ -1229,7 +1230,7 @@ Partial Public Class Converter
                     End If
 
                     ' The ASRX branch makes no change, so its scripts are written back as read.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If

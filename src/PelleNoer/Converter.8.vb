@@ -156,8 +156,8 @@ Partial Public Class Converter
                     Dim sCtrlID As String = DirectCast(objNode, XmlElement).GetAttribute("ScriptCtrlID")
                     If sType = "Template" And sCodeType = "Table" And sName = "CustomTemplate" And sCtrlID = "dashboard" Then
                         ' The template text is read from, and written back to, the first child
-                        ' node of the script element.
-                        Dim strHTML As String = objNode.ChildNodes(0).InnerText
+                        ' node of the script element; an element with no child has no text.
+                        Dim strHTML As String = objNode.ChildNodes(0)?.InnerText
                         If Not String.IsNullOrEmpty(strHTML) Then
                             ' Renames triple-brace placeholders while keeping the number. For
                             ' example, "{{{chart3}}}" and "{{{CHART12}}}" become "{{{item3}}}" and
