@@ -78,7 +78,7 @@ Public Class SetupTests
     End Sub
 
     ' Job 1: ASRX v5 merges VB chart bodies into a VB Chart_Rendering whatever script comes last;
-    ' a report v10 step meets a dashboard template script with no text.
+    ' a report v10 step and the event passes meet script elements with no text.
     <Fact>
     Public Sub ReportScriptStepsKeepLanguageAndEmptyTemplate()
         Dim oDoc = Convert("<Project Version=""9.0""><Database><Table TblName=""t""/></Database>" &
@@ -88,5 +88,6 @@ Public Class SetupTests
         Assert.Equal("VB", oScript.GetAttribute("ScriptLanguage"))
         Assert.StartsWith("' Chart Rendering event", oScript.InnerText)
         Convert("<Project Product=""PHPReportMaker"" Version=""13.0""><CustomScript ScriptType=""Template"" ScriptCodeType=""Table"" ScriptName=""CustomTemplate"" ScriptCtrlID=""dashboard""/></Project>", "prp", "PHR", "14.0")
+        Convert("<Project Product=""PHPMaker"" Version=""9.0""><CustomScript ScriptType=""Client"" ScriptCodeType=""Global"" ScriptName=""Client Code""/></Project>", "pmp", "PHP", "16.0")
     End Sub
 End Class

@@ -28,10 +28,11 @@ Partial Public Class Converter
             sName = cNode.Name.ToLower()
             If sName = "database" Or _
                sName = "linkdatabase" Then
-                ' These three values are read once, before any block rewrites the element. Every
-                ' later block tests these snapshots, not the updated attributes. For example, a
-                ' connection string converted to "ACCESS" below is not also turned into ODBC in
-                ' the same pass, and the PHP block parses the original DBConnstr.
+                ' These three values are read once, before any block rewrites the element. The
+                ' later blocks test these snapshots, not the updated attributes, except the ASP.NET
+                ' ODBC block, which reads the current DBType: a connection string converted to
+                ' "ACCESS" below is also turned into ODBC in the same pass. The PHP block parses
+                ' the original DBConnstr.
                 sDBTypeAttr = CType(cNode, XmlElement).GetAttribute("DBType")
                 sDBDBMSNameAttr = CType(cNode, XmlElement).GetAttribute("DBDBMSName")
                 sDBConnstrAttr = CType(cNode, XmlElement).GetAttribute("DBConnstr")
@@ -232,7 +233,7 @@ Partial Public Class Converter
                 '1.2 upgrade to 1.3
                 If m_SourceIntVer < 11 And m_TargetIntVer >= 11 And m_TargetProduct = "ASPX" Then
                     ' create system dsn and use the odbc driver
-                    If sDBTypeAttr.ToUpper() = "ACCESS" Then
+                    If CType(cNode, XmlElement).GetAttribute("DBType").ToUpper() = "ACCESS" Then
                         ' Get the DSN
                         Dim sDSN As String = CType(cNode, XmlElement).GetAttribute("DBName")
                         ' The DSN name is the database file name without its extension: DBName

@@ -51,8 +51,8 @@ Partial Public Class Converter
                     LangStr = DirectCast(tNode, XmlElement).GetAttribute("ScriptLanguage")
                     ' The script source is the first child of the CustomScript element, and the
                     ' same child is overwritten at the end of the iteration. An element with no
-                    ' children makes ChildNodes(0) Nothing, and reading InnerText then throws.
-                    tStr = tNode.ChildNodes(0).InnerText
+                    ' children is read as "" and not written back.
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Everything in this block is limited to server-side table scripts. The global
                     ' events handled further down (field access, Message_Showing, User_LoggingIn)
@@ -275,7 +275,7 @@ Partial Public Class Converter
 
                     ' Each CustomScript visited in this pass is written back, whether or not any
                     ' edit applied.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -299,7 +299,7 @@ Partial Public Class Converter
                     Dim scriptcodetype As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCodeType")
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     LangStr = DirectCast(tNode, XmlElement).GetAttribute("ScriptLanguage")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' m_TargetProduct is compared with "=", which under Option Compare Text
                     ' ignores case. The String.Replace edits inside are case-sensitive.
@@ -312,7 +312,7 @@ Partial Public Class Converter
                         End If
                         ' PHP scripts are written back inside the PHP block. The other products
                         ' write back in their own blocks.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                     End If
 
                     If m_TargetProduct = "ASPX" Then
@@ -376,7 +376,7 @@ Partial Public Class Converter
                         tStr = tStr.Replace("SessionBasicSearchType", "BasicSearch.Type")
                         tStr = tStr.Replace("BasicSearchType", "BasicSearch.Type")
 
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                     End If
 
                     If m_TargetProduct = "PHR" Then
@@ -404,7 +404,7 @@ Partial Public Class Converter
 
                         ' The converted text is stored before the chart extraction below. A table
                         ' script that is not a chart event keeps its full rewritten text.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             ' ScriptL1Key supplies the value compared with TblVar in the merged
@@ -467,7 +467,7 @@ Partial Public Class Converter
 
                         ' The rewritten text is saved before the chart bodies are cut out, so
                         ' non-chart table scripts keep it.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             tL1Key = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
@@ -511,7 +511,7 @@ Partial Public Class Converter
 
                         ' The text is saved before the chart extraction, so scripts that are not
                         ' merged keep the Args edit.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             tL1Key = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
@@ -752,7 +752,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Only the global User_Validated script is changed in this pass. Every other
                     ' CustomScript is rewritten with its own text.
@@ -765,7 +765,7 @@ Partial Public Class Converter
                         tStr = tStr.Replace("End Sub", "User_Validated = True" & System.Environment.NewLine & "End Function")
                     End If
 
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -1244,7 +1244,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Under Option Compare Text this name test ignores case.
                     If scriptname = "Chart_Rendered" Then
@@ -1276,7 +1276,7 @@ Partial Public Class Converter
 
                     ' Every CustomScript in this pass is written back. Only Chart_Rendered has any
                     ' lines commented out.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
