@@ -17,9 +17,10 @@ Partial Public Class Converter
     Private Sub ProcessEvents(ByRef ProjNode As XmlElement)
         Dim tStr As String
         ' LangStr is shared by the passes rather than scoped to one node. After the version 5 loop
-        ' it still holds the ScriptLanguage of the last CustomScript visited. That value picks VB
-        ' or C# for the generated ASRX chart nodes further down.
+        ' it still holds the ScriptLanguage of the last CustomScript visited. The generated ASRX
+        ' chart nodes take the language of the table scripts merged into them (ChartLangStr).
         Dim LangStr As String = ""
+        Dim ChartLangStr As String = ""
 
         ' Remove all CustomScript nodes when upgrading a DBAPP project to version 2
         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetIntVer >= 2 And m_TargetProduct = "DBAPP" Then
@@ -50,8 +51,8 @@ Partial Public Class Converter
                     LangStr = DirectCast(tNode, XmlElement).GetAttribute("ScriptLanguage")
                     ' The script source is the first child of the CustomScript element, and the
                     ' same child is overwritten at the end of the iteration. An element with no
-                    ' children makes ChildNodes(0) Nothing, and reading InnerText then throws.
-                    tStr = tNode.ChildNodes(0).InnerText
+                    ' children is read as "" and not written back.
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Everything in this block is limited to server-side table scripts. The global
                     ' events handled further down (field access, Message_Showing, User_LoggingIn)
@@ -274,7 +275,7 @@ Partial Public Class Converter
 
                     ' Each CustomScript visited in this pass is written back, whether or not any
                     ' edit applied.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -298,7 +299,7 @@ Partial Public Class Converter
                     Dim scriptcodetype As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCodeType")
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     LangStr = DirectCast(tNode, XmlElement).GetAttribute("ScriptLanguage")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' m_TargetProduct is compared with "=", which under Option Compare Text
                     ' ignores case. The String.Replace edits inside are case-sensitive.
@@ -311,7 +312,7 @@ Partial Public Class Converter
                         End If
                         ' PHP scripts are written back inside the PHP block. The other products
                         ' write back in their own blocks.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                     End If
 
                     If m_TargetProduct = "ASPX" Then
@@ -375,7 +376,7 @@ Partial Public Class Converter
                         tStr = tStr.Replace("SessionBasicSearchType", "BasicSearch.Type")
                         tStr = tStr.Replace("BasicSearchType", "BasicSearch.Type")
 
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                     End If
 
                     If m_TargetProduct = "PHR" Then
@@ -403,7 +404,7 @@ Partial Public Class Converter
 
                         ' The converted text is stored before the chart extraction below. A table
                         ' script that is not a chart event keeps its full rewritten text.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             ' ScriptL1Key supplies the value compared with TblVar in the merged
@@ -466,7 +467,7 @@ Partial Public Class Converter
 
                         ' The rewritten text is saved before the chart bodies are cut out, so
                         ' non-chart table scripts keep it.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             tL1Key = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
@@ -510,10 +511,11 @@ Partial Public Class Converter
 
                         ' The text is saved before the chart extraction, so scripts that are not
                         ' merged keep the Args edit.
-                        tNode.ChildNodes(0).InnerText = tStr
+                        If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
 
                         If scripttype?.ToLower() = "server" And scriptcodetype?.ToLower() = "table" Then
                             tL1Key = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
+                            ChartLangStr = LangStr
 
                             ' VB bodies are cut like ASR, from the first ")" to the last "End
                             ' Sub". C# bodies are cut like PHR, between the first "{" and the last
@@ -655,11 +657,11 @@ Partial Public Class Converter
                 If Not String.IsNullOrEmpty(cbStr) Then
                     Dim newnode As XmlElement
                     newnode = currentXmlDoc.CreateElement("CustomScript")
-                    ' The language of the generated ASRX node follows LangStr, which is the
-                    ' ScriptLanguage of the last CustomScript visited in the loop. It is not
-                    ' necessarily the language of the merged scripts. VB is chosen when LangStr
+                    ' The language of the generated ASRX node follows ChartLangStr, the
+                    ' ScriptLanguage of the last table server script visited in the loop, so it
+                    ' is the language of the merged scripts. VB is chosen when ChartLangStr
                     ' equals "VB" in any case, and C# otherwise.
-                    If LangStr = "VB" Then
+                    If ChartLangStr = "VB" Then
                         SaveAttribute(newnode, "ScriptLanguage", "VB")
                         ' The VB signature takes the chart as crChart, so the pasted bodies can
                         ' keep referring to chart.
@@ -689,9 +691,8 @@ Partial Public Class Converter
                 If caStr <> "" Then
                     Dim newnode As XmlElement
                     newnode = currentXmlDoc.CreateElement("CustomScript")
-                    ' The same last-visited-language rule decides the form of the Chart_Rendered
-                    ' node.
-                    If LangStr = "VB" Then
+                    ' The same language rule decides the form of the Chart_Rendered node.
+                    If ChartLangStr = "VB" Then
                         SaveAttribute(newnode, "ScriptLanguage", "VB")
                         ' Chart_Rendered adds chartxml ByRef after the chart parameter.
                         caStr = "' Chart Rendered event" & System.Environment.NewLine &
@@ -751,7 +752,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Only the global User_Validated script is changed in this pass. Every other
                     ' CustomScript is rewritten with its own text.
@@ -764,7 +765,7 @@ Partial Public Class Converter
                         tStr = tStr.Replace("End Sub", "User_Validated = True" & System.Environment.NewLine & "End Function")
                     End If
 
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -778,7 +779,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Under Option Compare Text these ScriptType tests ignore case. The matching
                     ' ConvertAspNet helper takes the script and the target product and returns new
@@ -977,8 +978,8 @@ Partial Public Class Converter
                         End If
                     End If
 
-                    ' Every CustomScript visited is written back, changed or not.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    ' Every CustomScript visited that has a text node is written back, changed or not.
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -994,7 +995,7 @@ Partial Public Class Converter
                 Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                 Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                 Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                tStr = tNode.ChildNodes(0).InnerText
+                tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                 If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetProduct = "PHP" Or m_TargetProduct = "PHR") Then
                     If scripttype = "Server" Then
@@ -1190,9 +1191,9 @@ Partial Public Class Converter
                     End If
                 End If
 
-                ' Every CustomScript is written back on every run, even when none of the gated
-                ' blocks ran.
-                tNode.ChildNodes(0).InnerText = tStr
+                ' Every CustomScript with a text node is written back on every run, even when none
+                ' of the gated blocks ran; an empty element is read as "" and left as it is.
+                If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
             End If
         Next
 
@@ -1208,7 +1209,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     If m_TargetProduct = "ASPX" Then
                         If scriptname = "Menu_Rendering" Then
@@ -1229,7 +1230,7 @@ Partial Public Class Converter
                     End If
 
                     ' The ASRX branch makes no change, so its scripts are written back as read.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
@@ -1243,7 +1244,7 @@ Partial Public Class Converter
                     Dim scriptname As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptName")
                     Dim ctrlid As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptCtrlID")
                     Dim l1key As String = DirectCast(tNode, XmlElement).GetAttribute("ScriptL1Key")
-                    tStr = tNode.ChildNodes(0).InnerText
+                    tStr = If(tNode.ChildNodes(0)?.InnerText, "")
 
                     ' Under Option Compare Text this name test ignores case.
                     If scriptname = "Chart_Rendered" Then
@@ -1275,7 +1276,7 @@ Partial Public Class Converter
 
                     ' Every CustomScript in this pass is written back. Only Chart_Rendered has any
                     ' lines commented out.
-                    tNode.ChildNodes(0).InnerText = tStr
+                    If tNode.HasChildNodes Then tNode.ChildNodes(0).InnerText = tStr
                 End If
             Next
         End If
