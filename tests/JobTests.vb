@@ -66,4 +66,54 @@ Public Class JobTests
         Assert.Equal(0, oDoc.SelectNodes("/Project/LinkDatabase | /Project/Extension | /Project/CustomScript").Count)
         Assert.Equal("", oDoc.DocumentElement.GetAttribute("AutoBrowseURL"))
     End Sub
+
+    ' Job 3: a PostgreSQL connection is split into the discrete fields for PHP and rebuilt from them leaving PHP.
+    <Fact>
+    Public Sub PostgreSqlConnectionToAndFromPhp()
+        Dim oDb = CType(Convert("<Project Product=""ASPNETMaker"" Version=""16.0""><Database DBType=""PostgreSQL"" DBConnstr=""Server=db1;Port=5432;Database=shop;Uid=u;Pwd=p""/></Project>", "agx", "PHP", "17.0").SelectSingleNode("//Database"), Xml.XmlElement)
+        Assert.Equal("DIRECT|db1|5432|shop|u|p|", String.Join("|", {"DBConnectionMethod", "DBHost", "DBPort", "DBName", "DBUID", "DBPwd", "DBConnstr"}.Select(Function(a) oDb.GetAttribute(a))))
+        oDb = CType(Convert("<Project Product=""PHPMaker"" Version=""16.0""><Database DBType=""PostgreSQL"" DBConnectionMethod=""DIRECT"" DBHost=""db1"" DBPort=""5432"" DBName=""shop"" DBUID=""u"" DBPwd=""p""/></Project>", "pmp", "ASPX", "17.0").SelectSingleNode("//Database"), Xml.XmlElement)
+        Assert.Equal("Server=db1;Port=5432;Database=shop;Uid=u;Pwd=p", oDb.GetAttribute("DBConnstr"))
+    End Sub
+
+    ' Job 1: the version 11 BodySize is written with a point on a comma-decimal machine.
+    <Fact>
+    Public Sub BodySizeKeepsDecimalPoint()
+        Dim oCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("0.875", Convert("<Project Product=""PHPMaker"" Version=""13.0"" BodySize=""14""><Database/></Project>", "pmp", "PHP", "14.0").DocumentElement.GetAttribute("BodySize"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
+    End Sub
+
+    ' Job 1: across versions 11 and 14 the map view template keeps its cleared key and gets the scoped id.
+    <Fact>
+    Public Sub MapViewTemplateKeyStaysCleared()
+        Dim oDoc = Convert("<Project Product=""PHPMaker"" Version=""13.0""><Database><Table TblName=""t"" TblType=""TABLE"" TblLoaded=""1""><Field FldName=""loc"" FldType=""200"" FldViewTemplate='{""id"":""GoogleMaps"",""apikey"":""YOUR_GOOGLE_MAPS_API_KEY""}'/></Table></Database></Project>", "pmp", "PHP", "17.0")
+        Assert.Equal("{""id"":""@phpmaker/googlemaps"",""apikey"":"""",""name"":""@phpmaker/googlemaps""}", CType(oDoc.SelectSingleNode("//Field"), Xml.XmlElement).GetAttribute("FldViewTemplate"))
+    End Sub
+
+    ' Job 4: converting a DBAPP 3 project again keeps its UploadPath.
+    <Fact>
+    Public Sub DbAppReconvertKeepsUploadPath()
+        Assert.Equal("files/", Convert("<Project Product=""DBAppMaker"" Version=""3.0"" UploadPath=""files/""><Database/></Project>", "amp", "DBAPP", "3.0").DocumentElement.GetAttribute("UploadPath"))
+    End Sub
+
+    ' Job 1: script renames keep identifiers that end in a renamed member, turn a foreach over
+    ' OrderedDictionary into var, and convert a PHP block spanning lines as server code.
+    <Fact>
+    Public Sub ScriptUpgradeRenames()
+        Dim sScripts = "<CustomScript ScriptType=""Server"" ScriptName=""a""><![CDATA[string sFldName = f.FldName; foreach (OrderedDictionary r in rows) x();]]></CustomScript>" &
+                       "<CustomScript ScriptType=""Client"" ScriptName=""b""><![CDATA[var sTableCaption = t.TableCaption;]]></CustomScript></Project>"
+        Dim oDoc = Convert("<Project Product=""ASPNETMaker"" Version=""15.0""><Database/>" & sScripts, "agx", "ASPX", "16.0")
+        Assert.Equal("string sFldName = f.Name; foreach (var r in rows) x();", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
+        Assert.Equal("var sTableCaption = t.Caption;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='b']").InnerText)
+        oDoc = Convert("<Project Product=""ASPNETReportMaker"" Version=""14.0""><Database/>" & sScripts, "nrp", "ASRX", "15.0")
+        Assert.Equal("string sFldName = f.Name; foreach (var r in rows) x();", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
+        Assert.Equal("var sTableCaption = t.Caption;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='b']").InnerText)
+        oDoc = Convert("<Project Product=""PHPMaker"" Version=""13.0""><Database/><CustomScript ScriptType=""Client""><![CDATA[var p = ""<?php" & vbLf & "echo EW_ROOT;" & vbLf & "?>"";]]></CustomScript></Project>", "pmp", "PHP", "14.0")
+        Assert.Equal("var p = ""<?php" & vbLf & "echo ROOT;" & vbLf & "?>"";", oDoc.SelectSingleNode("//CustomScript").InnerText)
+    End Sub
 End Class

@@ -80,8 +80,8 @@ Namespace pelleno.DraraRel
 
         ''' <summary>
         ''' Rewrites the project root for a change of language type. It returns False for an
-        ''' unsupported database type when targeting PHP, or for a non-DIRECT MySQL connection when
-        ''' leaving PHP; by then ProjID and HeaderLogo have already been changed, so the node is
+        ''' unsupported database type when targeting PHP, or for a non-DIRECT MySQL or PostgreSQL
+        ''' connection when leaving PHP; by then ProjID and HeaderLogo have already been changed, so the node is
         ''' left partly converted.
         ''' </summary>
         Private Function ProcessLanguageType(ByRef oNode As Xml.XmlElement) As Boolean
@@ -192,7 +192,7 @@ Namespace pelleno.DraraRel
 
                 ' Only for these type values is the connection string split into discrete host,
                 ' port, name and credential attributes; other types keep their DBConnstr.
-                If sDBType = "mysql" Or sDBType = "postgres" Then
+                If sDBType = "mysql" Or sDBType = "postgresql" Then
                     ' For example "Server=db1;Port=3306;Database=shop;Uid=u;Pwd=p" yields host
                     ' db1, port 3306, name shop, user u and password p.
                     aTokens = sConnstr.Split(";"c)
@@ -310,7 +310,7 @@ Namespace pelleno.DraraRel
 
                 ' Leaving PHP, the discrete connection fields are folded back into one connection
                 ' string; only DIRECT projects can be converted.
-                If sDBType = "mysql" Or sDBType = "postgres" Then
+                If sDBType = "mysql" Or sDBType = "postgresql" Then
                     If sDBConnectionMethod <> "DIRECT" Then
                         Return False 'unsupported connection method
                     End If
@@ -332,7 +332,7 @@ Namespace pelleno.DraraRel
                             sConnstr = sConnstr & "Option=16419;Stmt=;"
                         End If
                         sConnstr = sConnstr & "Database=" & sDBName & ";Uid=" & sDBUID & ";Pwd=" & sDBPwd
-                    ElseIf sDBType = "postgres" Then
+                    ElseIf sDBType = "postgresql" Then
                         sConnstr = ""
                         If m_TargetLangType = 1 Then
                             sConnstr = "Driver={PostgreSQL Unicode};"

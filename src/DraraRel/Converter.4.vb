@@ -621,7 +621,7 @@ Partial Public Class Converter
             ElseIf num < 12 Then
                 num = 12
             End If
-            sValue = convert.ToString((num * 2 \ 4) * 0.125)
+            sValue = convert.ToString((num * 2 \ 4) * 0.125, System.Globalization.CultureInfo.InvariantCulture)
             ProjNode.SetAttribute("BodySize", sValue)
             ' Each existing grid, table, sidebar, input and dropdown value is replaced with a
             ' fixed stylesheet variable or literal. Properties that were empty stay empty, so only

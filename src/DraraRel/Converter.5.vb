@@ -242,9 +242,9 @@ Partial Public Class Converter
                                         End If
                                     End If
 
-                                    ' Read once. Each version step below parses this same string,
-                                    ' not the attribute as rewritten by an earlier step. An empty
-                                    ' template skips all three steps.
+                                    ' Read once. The version 10 and 11 steps parse this string; the
+                                    ' version 14 step parses the attribute as the earlier steps left
+                                    ' it. An empty template skips all three steps.
                                     sViewTemplate = CType(FldChildNode, XmlElement).GetAttribute("FldViewTemplate")
                                     If Not String.IsNullOrEmpty(sViewTemplate) Then
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 _
@@ -308,7 +308,7 @@ Partial Public Class Converter
                                             ' "Custom" in any case, is left alone. Only product
                                             ' type 1 is affected.
                                             Try
-                                                currentJsonViewTemplate = JObject.Parse(sViewTemplate)
+                                                currentJsonViewTemplate = JObject.Parse(CType(FldChildNode, XmlElement).GetAttribute("FldViewTemplate"))
                                                 extName = currentJsonViewTemplate("id").ToString
                                                 If Not String.IsNullOrEmpty(extName) AndAlso Not extName.Equals("Custom", StringComparison.OrdinalIgnoreCase) Then
                                                     currentJsonViewTemplate("id") = "@" & If(m_TargetProduct = "ASPX", "aspnetmaker", "phpmaker") & "/" & currentJsonViewTemplate("id").ToString.ToLowerInvariant

@@ -33,16 +33,17 @@ Partial Public Class Converter
                 sResult = Regex.Replace(sResult, "\bew_StrToFloat\b", "ConvertToFloatString")
                 sResult = Regex.Replace(sResult, "\bew_VarPrint\b", "VarDump")
                 sResult = Regex.Replace(sResult, "\bew_CurrentUserIP\b", "CurrentUserIpAddress")
+                sResult = Regex.Replace(sResult, "\bforeach\s+\(OrderedDictionary\b", "foreach (var")
+                ' Runs after the foreach rule above, which would otherwise no longer find its type.
                 ' Drops an optional leading "ref " along with the type name, e.g. "ref
                 ' OrderedDictionary d" becomes "Dictionary<string, object> d".
                 sResult = Regex.Replace(sResult, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>")
-                sResult = Regex.Replace(sResult, "\bforeach\s+\(OrderedDictionary\b", "foreach (var")
                 sResult = Regex.Replace(sResult, "\bnew\s+OrderedDictionary\b", "new Dictionary<string, object>")
                 sResult = Regex.Replace(sResult, "\bCustomMsg\b", "CustomMessage")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldName\b", ".Name")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldIsDetailKey\b", ".IsDetailKey")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldName\b", ".Name")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldIsDetailKey\b", ".IsDetailKey")
                 sResult = Regex.Replace(sResult, "\bFldErrMsg\b", "ErrorMessage")
                 sResult = Regex.Replace(sResult, "\bObjForm\b", "CurrentForm")
                 sResult = Regex.Replace(sResult, "\bBreadcrumb\b", "CurrentBreadcrumb")
@@ -91,12 +92,12 @@ Partial Public Class Converter
                 sResult = Regex.Replace(sResult, "\bewr_StrToFloat\b", "ConvertToFloatString")
                 sResult = Regex.Replace(sResult, "\bewr_VarPrint\b", "VarDump")
                 sResult = Regex.Replace(sResult, "\bewr_CurrentUserIP\b", "CurrentUserIpAddress")
-                sResult = Regex.Replace(sResult, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>")
                 sResult = Regex.Replace(sResult, "\bforeach\s+\(OrderedDictionary\b", "foreach (var")
+                sResult = Regex.Replace(sResult, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>")
                 sResult = Regex.Replace(sResult, "\bnew\s+OrderedDictionary\b", "new Dictionary<string, object>")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldName\b", ".Name")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldName\b", ".Name")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
                 sResult = Regex.Replace(sResult, "\bFldErrMsg\b", "ErrorMessage")
                 sResult = Regex.Replace(sResult, "\bgsLanguage\b", "CurrentLanguage")
                 sResult = Regex.Replace(sResult, "\bgbSkipHeaderFooter\b", "SkipHeaderFooter")
@@ -126,16 +127,16 @@ Partial Public Class Converter
                 ' Runs after the specific renames above. Otherwise "@ew_JsEncode2" would become
                 ' "@JsEncode2" and the JsEncode rename would no longer match it.
                 sResult = Regex.Replace(sResult, "@ew_", "@")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
                 sResult = Regex.Replace(sResult, "\bgsLanguage\b", "CurrentLanguage")
                 sResult = Regex.Replace(sResult, "\bCustomMsg\b", "CustomMessage")
             ElseIf sProduct = "ASRX" Then
                 sResult = Regex.Replace(sResult, "\bewr_ExecuteScalar\b", "ExecuteScalar")
                 sResult = Regex.Replace(sResult, "\bewr_JsEncode2\b", "JsEncode")
                 sResult = Regex.Replace(sResult, "@ewr_", "@")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
                 sResult = Regex.Replace(sResult, "\bgsLanguage\b", "CurrentLanguage")
             End If
         End If
@@ -147,13 +148,13 @@ Partial Public Class Converter
         If Not String.IsNullOrEmpty(sResult) Then
             If sProduct = "ASPX" Then
                 sResult = Regex.Replace(sResult, "@ew_", "@")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".CustomMsg\b", ".CustomMessage")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.CustomMsg\b", ".CustomMessage")
             ElseIf sProduct = "ASRX" Then
                 sResult = Regex.Replace(sResult, "@ewr_", "@")
-                sResult = Regex.Replace(sResult, ".TableCaption\b", ".Caption")
-                sResult = Regex.Replace(sResult, ".FldCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.TableCaption\b", ".Caption")
+                sResult = Regex.Replace(sResult, "\.FldCaption\b", ".Caption")
             End If
         End If
         Return sResult
@@ -201,9 +202,9 @@ Partial Public Class Converter
             If sProduct = "PHP" Then
                 ' Converts embedded PHP blocks before the EW_ to "ew." rewrite, so constants
                 ' inside <?php ?> lose their prefix instead of gaining "ew.". The lazy match
-                ' handles each block separately. Without RegexOptions.Singleline, "." does not
-                ' cross line breaks.
-                sResult = Regex.Replace(sResult, "<\?php(.+?)\?>", New MatchEvaluator(AddressOf ConvertPhpMakerServerFn))
+                ' handles each block separately. RegexOptions.Singleline lets "." cross line
+                ' breaks, so a block spanning several lines is matched too.
+                sResult = Regex.Replace(sResult, "<\?php(.+?)\?>", New MatchEvaluator(AddressOf ConvertPhpMakerServerFn), RegexOptions.Singleline)
                 ' For example, EW_DATE_SEPARATOR becomes ew.DATE_SEPARATOR; the rest of the name
                 ' is left as it is.
                 sResult = Regex.Replace(sResult, "\bEW_", "ew.")
@@ -229,7 +230,7 @@ Partial Public Class Converter
                 sResult = Regex.Replace(sResult, "\.btn-google\b", ".social-auth-links a")
                 sResult = Regex.Replace(sResult, "\.btn-facebook\b", ".social-auth-links a")
             ElseIf sProduct = "PHR" Then
-                sResult = Regex.Replace(sResult, "<\?php(.+?)\?>", New MatchEvaluator(AddressOf ConvertPhpReportMakerServerFn))
+                sResult = Regex.Replace(sResult, "<\?php(.+?)\?>", New MatchEvaluator(AddressOf ConvertPhpReportMakerServerFn), RegexOptions.Singleline)
                 sResult = Regex.Replace(sResult, "\bEWR_", "ew.")
                 sResult = Regex.Replace(sResult, "\bewLanguage.Phrase", "ew.language.phrase")
                 sResult = Regex.Replace(sResult, "\bewrVar\b", "ew.vars")

@@ -91,7 +91,7 @@ Partial Public Class Converter
                                     ' An entry with three or more comma-separated parts is rebuilt
                                     ' from its first three parts only, so any further parts are
                                     ' dropped; if its privilege part is not an integer, the entry
-                                    ' is left out of the result.
+                                    ' is copied through verbatim.
                                     If fields.GetUpperBound(0) >= 2 Then
                                         Dim lvlid As String = fields(0)
                                         Dim lvlname As String = fields(1)
@@ -108,6 +108,11 @@ Partial Public Class Converter
                                                 newsecurity += ";"
                                             End If
                                             newsecurity += lvlid + "," + lvlname + "," + lvlpriv
+                                        Else
+                                            If Not String.IsNullOrEmpty(newsecurity) Then
+                                                newsecurity += ";"
+                                            End If
+                                            newsecurity += levels(iLevel)
                                         End If
                                     Else
                                         ' Entries with fewer than three parts are copied through

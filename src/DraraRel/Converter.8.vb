@@ -125,11 +125,12 @@ Namespace pelleno.DraraRel
                 SetProjectProperty(ProjNode, "UnalignApkFile", "app-release-unsigned.apk")
             End If
             ' There is no source-version test, so every conversion to version 3 or later clears
-            ' AutoBrowseURL and moves ServerFileFolder into the UploadPath attribute again.
+            ' AutoBrowseURL; ServerFileFolder is moved into the UploadPath attribute only while the
+            ' project has it, so a project converted before keeps its UploadPath.
             If Me.m_TargetIntVer >= 3 And Me.m_TargetProduct = "DBAPP" Then
                 ProjNode.SetAttribute("AutoBrowseURL", "")
                 Dim sServerFileFolder As String = GetProjectProperty(ProjNode, "ServerFileFolder")
-                ProjNode.SetAttribute("UploadPath", sServerFileFolder)
+                If ProjectHasProperty(ProjNode, "ServerFileFolder") Then ProjNode.SetAttribute("UploadPath", sServerFileFolder)
                 ' The property is read before it is removed, so its value survives in UploadPath.
                 RemoveProjectProperty(ProjNode, "ServerFileFolder")
             End If
