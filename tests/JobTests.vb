@@ -24,7 +24,7 @@ Public Class JobTests
             Dim sOutFile = oConverter.ConvertProject(WriteProject(
                 "<Project Product=""PHPMaker"" Version=""16.0""><Database DBType=""MySQL"" DBName=""shop"" DBHost=""db1"" DBUID=""u"" DBPwd=""p"" DBConnectionMethod=""DIRECT""/>" &
                 "<Extension Name=""Kept"" XmlFile=""kept.xml""/><Extension Name=""Gone"" XmlFile=""gone.xml""/><Menu MenuUrl=""orders.php""/>" &
-                "<CustomScript ScriptType=""Server"" ScriptCodeType=""addon"" ScriptName=""Global Code"" ScriptL1Key=""""><![CDATA[echo 1;]]></CustomScript></Project>", "pmp"), "ASPX", "17.0")
+                "<CustomScript ScriptType=""Server"" ScriptCodeType=""addon"" ScriptName=""Global Code"" ScriptL1Key=""""><![CDATA[echo 1;]]></CustomScript><CustomScript ScriptType=""Client"" ScriptName=""Client Code""/></Project>", "pmp"), "ASPX", "17.0")
             Dim oDoc As New Xml.XmlDocument()
             oDoc.Load(sOutFile)
             Assert.Equal("web.zip", oDoc.DocumentElement.GetAttribute("Template"))

@@ -519,7 +519,7 @@ Namespace pelleno.DraraRel
                     sL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptName")
                     sScriptLanguage = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptLanguage")
                     sScriptL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptL1Key")
-                    sScript = oChildNode.ChildNodes(0).InnerText
+                    sScript = If(oChildNode.ChildNodes(0)?.InnerText, "")
                     ' Server scripts become the target's base code from LoadCodeBase followed by
                     ' the old text passed through CommentCodes; client and template scripts keep
                     ' their text as is.
@@ -548,8 +548,8 @@ Namespace pelleno.DraraRel
                         End If
                     End If
 
-                    ' Written back for every script, changed or not.
-                    oChildNode.ChildNodes(0).InnerText = sScript
+                    ' Written back for every script with a text node, changed or not.
+                    If oChildNode.HasChildNodes Then oChildNode.ChildNodes(0).InnerText = sScript
                 End If
             Next
 

@@ -283,8 +283,8 @@ namespace pelleno.DraraRel
                         {   // Trusted_Connection=Yes;Integrated Security=SSPI;Persist Security Info=False;Initial Catalog=Northwind;Data Source=DC1\DB2016
                             // Earlier blocks only change attributes; this one also rewrites
                             // DBConnstr. dbType and dbConnstr were read once before any of them
-                            // ran, so every later block still tests the values from the file as
-                            // loaded.
+                            // ran, so the later blocks test the values from the file as loaded,
+                            // except the Access block, which reads the current DBType.
                             DbConnectionStringBuilder builder = new DbConnectionStringBuilder();
                             builder.ConnectionString = dbConnstr;
                             var prov = GetConnStrValue(builder, "Provider");
@@ -422,7 +422,7 @@ namespace pelleno.DraraRel
 
                     // ASPX Microsoft Access -> ODBC
                     if (m_SourceIntVer < 11 & m_TargetIntVer >= 11 & string.Compare(m_TargetProduct, "ASPX", true) == 0)
-                        if (string.Compare(dbType.ToUpper(), "ACCESS", true) == 0)
+                        if (string.Compare(((XmlElement)node).GetAttribute("DBType").ToUpper(), "ACCESS", true) == 0)
                         {   // mydb;C:\Work\mydb.mdb;admin;123
                             var dsn = ((XmlElement)node).GetAttribute("DBName");
                             // The DSN name is the database file name without its extension. For
