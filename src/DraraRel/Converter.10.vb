@@ -47,8 +47,9 @@ Partial Public Class Converter
         End If
         m_SourceVersion = oRoot.GetAttribute("Version")
         Dim stringParts As String() = m_SourceVersion.Split(New Char() {"."c})
+        Integer.TryParse(stringParts(0), m_SourceMjVer)
+        m_SourceMnVer = 0
         If stringParts.GetUpperBound(0) >= 1 Then
-            Integer.TryParse(stringParts(0), m_SourceMjVer)
             Integer.TryParse(stringParts(1), m_SourceMnVer)
         End If
     End Sub

@@ -17,7 +17,7 @@ Partial Public Class Converter
         Dim sRelatedDBid = oLinkDb.GetAttribute("DBID")
         Dim sDBid = sRelatedDBid
         Dim iIndex As Integer = 1
-        Dim oNode = CType(oDoc.SelectSingleNode("/Project/LinkDatabase[@DBID='" & sDBid & "']"), XmlElement)
+        Dim oNode = CType(oDoc.SelectSingleNode("/Project/LinkDatabase[@DBID=" & XPathLiteral(sDBid) & "]"), XmlElement)
         While oNode IsNot Nothing
             Dim bSame = True
             For Each sAttr In {"DBType", "DBHost", "DBPort", "DBName", "DBPath", "DBConnstr"}
@@ -26,7 +26,7 @@ Partial Public Class Converter
             If bSame Then Return String.Empty
             iIndex += 1
             sDBid = sRelatedDBid & iIndex
-            oNode = CType(oDoc.SelectSingleNode("/Project/LinkDatabase[@DBID='" & sDBid & "']"), XmlElement)
+            oNode = CType(oDoc.SelectSingleNode("/Project/LinkDatabase[@DBID=" & XPathLiteral(sDBid) & "]"), XmlElement)
         End While
         Return sDBid
     End Function
@@ -39,7 +39,7 @@ Partial Public Class Converter
     ''' </summary>
     Private Sub ResolveMenuItem(oDoc As XmlDocument, sOldTblName As String, sNewTblName As String)
         Dim bImport = oDoc IsNot currentXmlDoc
-        For Each oMenuNode As XmlElement In oDoc.SelectNodes("/Project/Menu[@MenuUrl='" & sOldTblName & "']")
+        For Each oMenuNode As XmlElement In oDoc.SelectNodes("/Project/Menu[@MenuUrl=" & XPathLiteral(sOldTblName) & "]")
             If bImport = (oMenuNode.GetAttribute("MenuSource") <> "") Then
                 oMenuNode.SetAttribute("MenuUrl", sNewTblName)
                 oMenuNode.RemoveAttribute("MenuSource")
@@ -54,7 +54,7 @@ Partial Public Class Converter
     ''' </summary>
     Private Sub RenameRelatedNodes(oDoc As XmlDocument, sOldTblName As String, sNewTblName As String)
         For Each sAttr In {"TblRptSrc", "TblMasterTbl", "FldTagLnkTbl", "ChartSourceTable", "ChartDrillTable", "SourceTable", "ScriptL1Key"}
-            For Each oAttr As XmlNode In oDoc.SelectNodes("//@" & sAttr & "[.='" & sOldTblName & "']")
+            For Each oAttr As XmlNode In oDoc.SelectNodes("//@" & sAttr & "[.=" & XPathLiteral(sOldTblName) & "]")
                 oAttr.Value = sNewTblName
             Next
         Next
@@ -68,12 +68,21 @@ Partial Public Class Converter
         For Each oMenuNode As XmlElement In oDoc.SelectNodes("/Project/Menu")
             Dim sMenuUrl = oMenuNode.GetAttribute("MenuUrl")
             If sMenuUrl <> "" And (sTblName = "" Or sMenuUrl = sTblName) And oMenuNode.GetAttribute("MenuCustomUrl") <> "1" Then
-                If oDoc.SelectSingleNode("/Project/Database/Table[@TblName='" & sMenuUrl & "' and @TblGen='1']") Is Nothing Then
+                If oDoc.SelectSingleNode("/Project/Database/Table[@TblName=" & XPathLiteral(sMenuUrl) & " and @TblGen='1']") Is Nothing Then
                     oMenuNode.SetAttribute("MenuShow", "0")
                 End If
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' The value as an XPath string literal for this class's attribute tests: in apostrophes, or in
+    ''' quotes when it holds an apostrophe, so a name such as O'Hara still makes a valid query.
+    ''' </summary>
+    Private Function XPathLiteral(sValue As String) As String
+        If sValue.Contains("'") Then Return """" & sValue & """"
+        Return "'" & sValue & "'"
+    End Function
 
 #End Region
 

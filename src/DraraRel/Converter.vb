@@ -123,6 +123,7 @@ Namespace pelleno.DraraRel
                         Exit For
                     End If
                 Next
+                odbcKey.Close()
 
                 If Not dsnFound Then
                     ' When the DSN is not found, the call is repeated with an empty DBQ; its
@@ -201,8 +202,8 @@ Namespace pelleno.DraraRel
         '
         Public Function ConvertProject(ByVal sFile As String, ByVal sTargetProduct As String, ByVal sTargetVersion As String) As String
 
-            ' Stays "" unless ConvertXml returns a path; any exception here is swallowed and the
-            ' caller just receives "".
+            ' Stays "" unless ConvertXml returns a path; an exception here gives "" with its
+            ' message in ErrorMessage.
             Dim sOutFile As String = ""
 
             Try
@@ -222,10 +223,11 @@ Namespace pelleno.DraraRel
                 p_prodname = m_TargetIntName
 
                 ' "18.2" splits into "18" and "2", giving major 18 and minor 2; a version with no
-                ' dot leaves both fields as they were, and a non-numeric part sets its field to 0.
+                ' dot gives minor 0, and a non-numeric part sets its field to 0.
                 Dim stringParts As String() = m_TargetVersion.Split(New Char() {"."c})
+                Integer.TryParse(stringParts(0), m_TargetMjVer)
+                m_TargetMnVer = 0
                 If stringParts.GetUpperBound(0) >= 1 Then
-                    Integer.TryParse(stringParts(0), m_TargetMjVer)
                     Integer.TryParse(stringParts(1), m_TargetMnVer)
                 End If
 
@@ -244,6 +246,8 @@ Namespace pelleno.DraraRel
                 sOutFile = ConvertXml(sFile)
 
             Catch ex As Exception
+
+                m_ErrorMessage = "Convert Project File failed: " & ex.Message
 
             End Try
 
@@ -581,21 +585,22 @@ Convert_Failed:
                         ' leaves it out and keeps the related id.
                         Dim sDBid = ResolveLinkDbId(oDoc, oRelatedChildNode)
                         If Not String.IsNullOrEmpty(sDBid) Then
+                            ' When the id changed, tables under this lookup database in the related
+                            ' document that pointed at the old id are retargeted to the new one,
+                            ' before the copy is imported, so the imported tables follow it.
+                            If sDBid <> sRelatedDBid Then
+                                For Each oRelatedChieldNode As XmlNode In oRelatedChildNode.ChildNodes
+                                    If oRelatedChieldNode.Name.ToLower = "table" Then
+                                        Dim sLinkDBID = CType(oRelatedChieldNode, XmlElement).GetAttribute("LinkDBID")
+                                        If sRelatedDBid = sLinkDBID Then CType(oRelatedChieldNode, XmlElement).SetAttribute("LinkDBID", sDBid)
+                                    End If
+                                Next
+                            End If
                             Dim oLinkDBNode = oDoc.ImportNode(oRelatedChildNode, True)
                             oDoc.DocumentElement.AppendChild(oLinkDBNode)
                             CType(oLinkDBNode, XmlElement).SetAttribute("DBID", sDBid)
                         Else
                             sDBid = CType(oRelatedChildNode, XmlElement).GetAttribute("DBID")
-                        End If
-                        ' When the id changed, tables under this lookup database in the related
-                        ' document that pointed at the old id are retargeted to the new one.
-                        If sDBid <> sRelatedDBid Then
-                            For Each oRelatedChieldNode As XmlNode In oRelatedChildNode.ChildNodes
-                                If oRelatedChieldNode.Name.ToLower = "table" Then
-                                    Dim sLinkDBID = CType(oRelatedChieldNode, XmlElement).GetAttribute("LinkDBID")
-                                    If sRelatedDBid = sLinkDBID Then CType(oRelatedChieldNode, XmlElement).SetAttribute("LinkDBID", sDBid)
-                                End If
-                            Next
                         End If
                     End If
                 End If
@@ -618,7 +623,7 @@ Convert_Failed:
                             '
                             If sTblLoaded = "0" Or (sTblGen = "0" And sTblType <> "REPORT" And sTblType <> "LINKTABLE") Then
                                 Dim bSkip = True
-                                Dim oChildNoteList = oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc='" & sTblName & "']")
+                                Dim oChildNoteList = oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc=" & XPathLiteral(sTblName) & "]")
                                 For Each oChildNote As XmlNode In oChildNoteList
                                     Dim sChildTblType = CType(oChildNote, XmlElement).GetAttribute("TblType")
                                     Dim sChildTblGen = CType(oChildNote, XmlElement).GetAttribute("TblGen")
@@ -677,7 +682,7 @@ Convert_Failed:
                         Dim sScriptL2Key = CType(oRelatedChildNode, XmlElement).GetAttribute("ScriptL2Key")
                         ' A script is identified by all six attributes; XPath compares them
                         ' exactly, including case.
-                        Dim oScriptNode = oDoc.SelectSingleNode("/Project/CustomScript[@ScriptType='" & sScriptType & "' and @ScriptCodeType = '" & sScriptCodeType & "' and @ScriptName = '" & sScriptName & "' and @ScriptCtrlID = '" & sScriptCtrlID & "' and @ScriptL1Key = '" & sScriptL1Key & "' and @ScriptL2Key = '" & sScriptL2Key & "']")
+                        Dim oScriptNode = oDoc.SelectSingleNode("/Project/CustomScript[@ScriptType=" & XPathLiteral(sScriptType) & " and @ScriptCodeType = " & XPathLiteral(sScriptCodeType) & " and @ScriptName = " & XPathLiteral(sScriptName) & " and @ScriptCtrlID = " & XPathLiteral(sScriptCtrlID) & " and @ScriptL1Key = " & XPathLiteral(sScriptL1Key) & " and @ScriptL2Key = " & XPathLiteral(sScriptL2Key) & "]")
                         ' Only missing scripts are added, so a matching script already in the main
                         ' project always wins.
                         If oScriptNode Is Nothing Then
@@ -711,7 +716,7 @@ Convert_Failed:
                                 ' A same-named table in the converted import copy that is also
                                 ' generated causes the save copy's table to be set to not
                                 ' generated.
-                                Dim oImportTable = oImportDoc.SelectSingleNode("/Project/Database/Table[@TblName='" & sTblName & "']")
+                                Dim oImportTable = oImportDoc.SelectSingleNode("/Project/Database/Table[@TblName=" & XPathLiteral(sTblName) & "]")
                                 Dim bSkip = False
                                 If oImportTable IsNot Nothing Then
                                     Dim sTblGenImport = CType(oImportTable, XmlElement).GetAttribute("TblGen")
@@ -721,7 +726,7 @@ Convert_Failed:
                                     CType(oSaveChieldNode, XmlElement).SetAttribute("TblGen", "0")
                                     ' Its menu item, matched by MenuUrl equal to the table name,
                                     ' is hidden rather than removed.
-                                    Dim oSaveMenuNode = oSaveDoc.SelectSingleNode("/Project/Menu[@MenuUrl='" & sTblName & "']")
+                                    Dim oSaveMenuNode = oSaveDoc.SelectSingleNode("/Project/Menu[@MenuUrl=" & XPathLiteral(sTblName) & "]")
                                     If oSaveMenuNode IsNot Nothing Then
                                         CType(oSaveMenuNode, XmlElement).SetAttribute("MenuShow", "0")
                                     End If
@@ -743,7 +748,7 @@ Convert_Failed:
             If sTblType = "REPORT" Or sTblType = "LINKTABLE" Then
                 Return ResolveTblName(oDoc, sTblName)
             End If
-            Dim oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName='" & sTblName & "']")
+            Dim oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName=" & XPathLiteral(sTblName) & "]")
             ' Empty tells the caller to skip the table.
             If oNode IsNot Nothing Then Return String.Empty
             Return sTblName
@@ -755,13 +760,13 @@ Convert_Failed:
             ' The counter starts at 1, so the first suffix tried is 2.
             Dim iIndex As Integer = 1
             Dim sTblName = TblName
-            Dim oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName='" & sTblName & "']")
+            Dim oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName=" & XPathLiteral(sTblName) & "]")
             ' If "Sales" and "Sales2" exist but "Sales3" does not, the loop stops and returns
             ' "Sales3"; a name not in use is returned unchanged.
             While oNode IsNot Nothing
                 iIndex += 1
                 sTblName = TblName & iIndex
-                oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName='" & sTblName & "']")
+                oNode = oDoc.SelectSingleNode("/Project/Database/Table[@TblName=" & XPathLiteral(sTblName) & "]")
             End While
             Return sTblName
         End Function

@@ -133,6 +133,7 @@ Partial Public Class Converter
                             ' node, so the change lands in the XML document itself.
                             jsonProperties = JsonConvert.SerializeObject(properties)
                             CType(prpNode.FirstChild, XmlCDataSection).Data = jsonProperties
+                            Return True
                         End If
                     Next
                 End If
@@ -591,6 +592,7 @@ Partial Public Class Converter
                 ' GetValue returns the given empty-string default when the value name is missing,
                 ' so a missing value and an empty one both give "".
                 Dim oTempValue = oBaseKey.GetValue(sKey, String.Empty)
+                oBaseKey.Close()
                 If IsNothing(oTempValue) Then
                     Return String.Empty
                 Else

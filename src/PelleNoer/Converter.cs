@@ -147,10 +147,11 @@ namespace pelleno.PelleNoer
                 // every conversion to DBAPP v3 or later, and resets AutoBrowseURL to empty each
                 // time.
                 ProjNode.SetAttribute("AutoBrowseURL", "");
-                // UploadPath is always overwritten with ServerFileFolder before that property is
-                // removed. On a repeated run this can give an empty UploadPath.
+                // UploadPath takes ServerFileFolder before that property is removed, only while
+                // the project has it, so a project converted before keeps its UploadPath.
                 string uploadPath = GetProjectProperty(ref ProjNode, "ServerFileFolder");
-                ProjNode.SetAttribute("UploadPath", uploadPath);
+                if (ProjectHasProperty(ref ProjNode, "ServerFileFolder"))
+                    ProjNode.SetAttribute("UploadPath", uploadPath);
                 RemoveProjectProperty(ref ProjNode, "ServerFileFolder");
             }
 
@@ -224,7 +225,7 @@ namespace pelleno.PelleNoer
                     }
 
                     // Add missing properties to v10 of ASPX and ASRX
-                    if (m_TargetIntVer >= 10 && (String.Compare(m_TargetProduct, "ASPX", true) == 0 || String.Compare(m_TargetProduct, "ASRX", true) == 0))
+                    if (m_SourceIntVer < 10 && m_TargetIntVer >= 10 && (String.Compare(m_TargetProduct, "ASPX", true) == 0 || String.Compare(m_TargetProduct, "ASRX", true) == 0))
                     {
                         // With no Access or Oracle database the project moves to netcoreapp2.0.
                         // Otherwise it stays on .NET Framework, keeping an allowed value and
@@ -256,9 +257,9 @@ namespace pelleno.PelleNoer
                     }
 
                     // Add missing properties to v11 of ASPX and ASRX
-                    if (m_TargetIntVer >= 11 && (String.Compare(m_TargetProduct, "ASPX", true) == 0 || String.Compare(m_TargetProduct, "ASRX", true) == 0))
+                    if (m_SourceIntVer < 11 && m_TargetIntVer >= 11 && (String.Compare(m_TargetProduct, "ASPX", true) == 0 || String.Compare(m_TargetProduct, "ASRX", true) == 0))
                     {
-                        // For targets of v11 or later this overwrites the v10 framework choice
+                        // On an upgrade across v11 this overwrites the v10 framework choice
                         // unconditionally, including the one made for Access or Oracle.
                         AGProperty prop = properties.Find(x => String.Compare(x.Id, "TargetFramework", true) == 0);
                         if (prop != null)
@@ -733,11 +734,11 @@ namespace pelleno.PelleNoer
             // Clear locales in v14 of RWD and MASTER
             if (m_SourceIntVer < 14 && m_TargetIntVer >= 14 && m_TargetPrdType == 1)
             {
-                // SelectNodes returns a list built before the loop starts, so removing children
-                // while iterating does not skip nodes.
+                // SelectNodes returns a list that is filled lazily, so it is walked from the end:
+                // Count reads every node before the first removal.
                 XmlNodeList localeNodes = ProjNode.SelectNodes("Locale");
-                foreach (XmlNode node in localeNodes)
-                    ProjNode.RemoveChild(node);
+                for (int i = localeNodes.Count - 1; i >= 0; i--)
+                    ProjNode.RemoveChild(localeNodes[i]);
             }
 
             // Migrate project audit path to log path in v24 of RWD and MASTER

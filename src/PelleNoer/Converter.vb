@@ -420,6 +420,9 @@ Namespace pelleno.DraraRel
                     Next
                 End If
             Next
+            For Each oKey As RegistryKey In {oRegKey, oRegKeyDatabase, oRegKeyTable, oRegKeyChart, oRegKeyField}
+                If Not (oKey Is Nothing) Then oKey.Close()
+            Next
 
             Return True
         End Function
@@ -447,11 +450,11 @@ Namespace pelleno.DraraRel
             Dim fNodeList As XmlNodeList
             ' XPath compares TblName with case sensitivity, unlike the = comparisons elsewhere in
             ' this class.
-            fNodeList = oDoc.SelectNodes("/Project/Database/Table[@TblName='" & TblName & "']/Chart")
+            fNodeList = oDoc.SelectNodes("/Project/Database/Table[@TblName=" & XPathLiteral(TblName) & "]/Chart")
             If fNodeList.Count > 0 Then
                 ReportConvertRequired = True
             End If
-            fNodeList = oDoc.SelectNodes("/Project/Database/Table[@TblName='" & TblName & "']/Field[@FldDrillParameter='1']")
+            fNodeList = oDoc.SelectNodes("/Project/Database/Table[@TblName=" & XPathLiteral(TblName) & "]/Field[@FldDrillParameter='1']")
             If fNodeList.Count > 0 Then
                 ReportConvertRequired = True
             End If
@@ -469,7 +472,7 @@ Namespace pelleno.DraraRel
                 If sTblLoaded = "1" And sTblGen = "1" Then
                     If sTblReportType = "dashboard" Then
                         ' update dashboard table source
-                        Dim dashboardlist As XmlNodeList = oNode.SelectNodes("DashboardItem[@SourceTable='" & TblName & "']")
+                        Dim dashboardlist As XmlNodeList = oNode.SelectNodes("DashboardItem[@SourceTable=" & XPathLiteral(TblName) & "]")
                         If dashboardlist.Count > 0 Then
                             ReportConvertRequired = True
                         End If
@@ -478,7 +481,7 @@ Namespace pelleno.DraraRel
                         Next
                     End If
                     'update drill to table from other tables
-                    Dim chartlist As XmlNodeList = oNode.SelectNodes("Chart[@ChartDrillTable='" & TblName & "']")
+                    Dim chartlist As XmlNodeList = oNode.SelectNodes("Chart[@ChartDrillTable=" & XPathLiteral(TblName) & "]")
                     If chartlist.Count > 0 Then
                         ReportConvertRequired = True
                     End If
