@@ -90,4 +90,11 @@ Public Class SetupTests
         Convert("<Project Product=""PHPReportMaker"" Version=""13.0""><CustomScript ScriptType=""Template"" ScriptCodeType=""Table"" ScriptName=""CustomTemplate"" ScriptCtrlID=""dashboard""/></Project>", "prp", "PHR", "14.0")
         Convert("<Project Product=""PHPMaker"" Version=""9.0""><CustomScript ScriptType=""Client"" ScriptCodeType=""Global"" ScriptName=""Client Code""/></Project>", "pmp", "PHP", "16.0")
     End Sub
+
+    ' Job 1: the ASP.NET version 10 and 11 framework steps run only across those versions.
+    <Fact>
+    Public Sub FrameworkStepsRunOnlyAcrossTheirVersions()
+        Dim oDoc = Convert("<Project Product=""ASPNETMaker"" Version=""30.0""><Properties><![CDATA[[{""Id"":""TargetFramework"",""Value"":""net8.0""}]]]></Properties></Project>", "agx", "ASPX", "31.0")
+        Assert.Contains("""net8.0""", oDoc.SelectSingleNode("//Properties").InnerText)
+    End Sub
 End Class

@@ -202,9 +202,9 @@ Namespace pelleno.DraraRel
                             End If
                         End If
                     End If
-                    ' This gate has no upgrade-flag checks, so it reapplies on every ASPX or ASRX
-                    ' conversion to version 10 or later.
-                    If Me.m_TargetIntVer >= 10 And (Me.m_TargetProduct = "ASPX" Or Me.m_TargetProduct = "ASRX") Then
+                    ' This gate has no upgrade-flag checks, so it applies on every ASPX or ASRX
+                    ' conversion from below version 10 to version 10 or later.
+                    If Me.m_SourceIntVer < 10 And Me.m_TargetIntVer >= 10 And (Me.m_TargetProduct = "ASPX" Or Me.m_TargetProduct = "ASRX") Then
                         matchedProp = propList.Find(Function(x) x.Id = "TargetFramework")
                         If matchedProp IsNot Nothing Then
                             ' With no Access or Oracle database, .NET Core is chosen. Otherwise a
@@ -235,10 +235,10 @@ Namespace pelleno.DraraRel
                             End If
                         End If
                     End If
-                    ' For targets of 11 or later, this overwrites the framework just chosen,
-                    ' whatever the database count. Later blocks for ASPX at versions 12 and 13
+                    ' Across version 11, this overwrites the framework just chosen, whatever the
+                    ' database count. Later blocks for ASPX at versions 12 and 13
                     ' overwrite it again, so the highest gate passed decides the final value.
-                    If Me.m_TargetIntVer >= 11 And (Me.m_TargetProduct = "ASPX" Or Me.m_TargetProduct = "ASRX") Then
+                    If Me.m_SourceIntVer < 11 And Me.m_TargetIntVer >= 11 And (Me.m_TargetProduct = "ASPX" Or Me.m_TargetProduct = "ASRX") Then
                         matchedProp = propList.Find(Function(x) x.Id = "TargetFramework")
                         If matchedProp IsNot Nothing Then
                             matchedProp.Value = "netcoreapp2.1"
@@ -570,8 +570,9 @@ Namespace pelleno.DraraRel
             If Me.m_SourceIntVer < 14 And Me.m_TargetIntVer >= 14 And Me.m_TargetPrdType = 1 Then
                 ' These changes apply to ASPNET V15.0 and later
                 ' To distinguish it from PHP and ASPNET, we must check if it is ASPNET V15.0
+                ' The matches are copied into a List first, so the removals do not end the walk.
                 Dim lNodes As XmlNodeList = ProjNode.SelectNodes("Locale")
-                For Each lNode As XmlNode In lNodes
+                For Each lNode As XmlNode In lNodes.Cast(Of XmlNode)().ToList()
                     ProjNode.RemoveChild(lNode)
                 Next
             End If
