@@ -87,7 +87,7 @@ Partial Public Class Converter
 									' list is not changed while it is being enumerated; each chart
 									' is found again by its ChartName, quoted with " when the name holds an apostrophe.
 									For Each detail In removelist
-										Dim chartToRemove As XmlNode = tbl.SelectSingleNode("Chart[@ChartName=" & If(detail.Contains("'"), """" & detail & """", "'" & detail & "'") & "]")
+										Dim chartToRemove As XmlNode = tbl.SelectSingleNode("Chart[@ChartName=" & XPathLiteral(detail) & "]")
 										tbl.RemoveChild(chartToRemove)
 									Next
 									If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 12 And m_TargetIntVer >= 12 Then
@@ -103,7 +103,7 @@ Partial Public Class Converter
 					' Tables are removed once every Table child has been visited, again by looking
 					' each one up by its TblName, quoted with " when the name holds an apostrophe.
 					For Each detail In tbllist
-						Dim tblnode As XmlNode = objNode.SelectSingleNode("Table[@TblName=" & If(detail.Contains("'"), """" & detail & """", "'" & detail & "'") & "]")
+						Dim tblnode As XmlNode = objNode.SelectSingleNode("Table[@TblName=" & XPathLiteral(detail) & "]")
 						objNode.RemoveChild(tblnode)
 					Next
 			End Select
