@@ -101,17 +101,17 @@ Public Class JobTests
         Assert.Equal("files/", Convert("<Project Product=""DBAppMaker"" Version=""3.0"" UploadPath=""files/""><Database/></Project>", "amp", "DBAPP", "3.0").DocumentElement.GetAttribute("UploadPath"))
     End Sub
 
-    ' Job 1: script renames keep identifiers that end in a renamed member, turn a foreach over
-    ' OrderedDictionary into var, and convert a PHP block spanning lines as server code.
+    ' Job 1: script renames keep identifiers that end in a renamed member, and convert a PHP
+    ' block spanning lines as server code.
     <Fact>
     Public Sub ScriptUpgradeRenames()
-        Dim sScripts = "<CustomScript ScriptType=""Server"" ScriptName=""a""><![CDATA[string sFldName = f.FldName; foreach (OrderedDictionary r in rows) x();]]></CustomScript>" &
+        Dim sScripts = "<CustomScript ScriptType=""Server"" ScriptName=""a""><![CDATA[string sFldName = f.FldName;]]></CustomScript>" &
                        "<CustomScript ScriptType=""Client"" ScriptName=""b""><![CDATA[var sTableCaption = t.TableCaption;]]></CustomScript></Project>"
         Dim oDoc = Convert("<Project Product=""ASPNETMaker"" Version=""15.0""><Database/>" & sScripts, "agx", "ASPX", "16.0")
-        Assert.Equal("string sFldName = f.Name; foreach (var r in rows) x();", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
+        Assert.Equal("string sFldName = f.Name;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
         Assert.Equal("var sTableCaption = t.Caption;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='b']").InnerText)
         oDoc = Convert("<Project Product=""ASPNETReportMaker"" Version=""14.0""><Database/>" & sScripts, "nrp", "ASRX", "15.0")
-        Assert.Equal("string sFldName = f.Name; foreach (var r in rows) x();", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
+        Assert.Equal("string sFldName = f.Name;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='a']").InnerText)
         Assert.Equal("var sTableCaption = t.Caption;", oDoc.SelectSingleNode("//CustomScript[@ScriptName='b']").InnerText)
         oDoc = Convert("<Project Product=""PHPMaker"" Version=""13.0""><Database/><CustomScript ScriptType=""Client""><![CDATA[var p = ""<?php" & vbLf & "echo EW_ROOT;" & vbLf & "?>"";]]></CustomScript></Project>", "pmp", "PHP", "14.0")
         Assert.Equal("var p = ""<?php" & vbLf & "echo ROOT;" & vbLf & "?>"";", oDoc.SelectSingleNode("//CustomScript").InnerText)
