@@ -62,7 +62,7 @@ Partial Public Class Converter
     ''' FILE, ...) becomes TEXT. An empty tag stays empty.
     ''' </summary>
     Private Sub ConvertFieldHtmlTag(ByRef oField As XmlElement)
-        If m_SourcePrdType = 1 And m_TargetPrdType = 2 Then
+        If m_SourcePrdType = TargetProductType.Web And m_TargetPrdType = TargetProductType.Report Then
             Dim sTag As String = oField.GetAttribute("FldHtmlTag")
             If sTag <> "" And sTag <> "SELECT" And sTag <> "RADIO" And sTag <> "CHECKBOX" And sTag <> "TEXT" Then
                 oField.SetAttribute("FldHtmlTag", "TEXT")

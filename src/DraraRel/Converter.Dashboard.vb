@@ -16,7 +16,7 @@ Partial Public Class Converter
         Dim strTblReportType As String
         ' All five flags must hold, otherwise the project is left exactly as it was. Because of
         ' Option Compare Text, every string "=" test below ignores case.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And m_TargetPrdType = 2 Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And m_TargetPrdType = TargetProductType.Report Then
             For Each objNode As XmlNode In ProjNode.ChildNodes
                 If objNode.Name.ToLower = "database" Then
                     For Each tblNode As XmlNode In objNode.ChildNodes

@@ -46,7 +46,7 @@ Partial Public Class Converter
 
                 ' upgrade from version < 6.0, set DBSchema="" for sqlserver
                 If m_SourceIntVer < 6 And m_TargetIntVer >= 6 And _
-                   (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                   (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                     ' Clears any stored schema for server-type databases; the test ignores case
                     ' because of ToUpper.
                     If sDBTypeAttr.ToUpper().StartsWith("MICROSOFT SQL SERVER") Then
@@ -56,7 +56,7 @@ Partial Public Class Converter
 
                 ' Upgrade from version < 9.0 to 9.0 or above
                 If m_SourceIntVer < 9 And m_TargetIntVer >= 9 And _
-                   (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                   (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                     If sDBTypeAttr.ToUpper().StartsWith("MICROSOFT SQL SERVER") Then
                         ' Normalizes any DBType that merely starts with the prefix, such as one
                         ' with a trailing version, to the bare type name.
@@ -71,7 +71,7 @@ Partial Public Class Converter
 
                 ' Upgrade connstr
                 If m_SourceIntVer < 9 And m_TargetIntVer >= 9 And _
-                   (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                   (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                     ' Applies only to entries stored as a raw connection string. The provider
                     ' named inside that string decides which of the three branches below rewrites
                     ' the element; a provider matching none leaves the element as it was.

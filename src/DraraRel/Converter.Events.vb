@@ -35,7 +35,7 @@ Partial Public Class Converter
         End If
 
         ' Convert event parameters as per version 4 (Web)
-        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = 1 Then ' Target is Web
+        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Web Then ' Target is Web
             ' This pass neither adds nor removes nodes and only replaces script text, so
             ' ChildNodes can be walked directly.
             For Each tNode As XmlNode In ProjNode.ChildNodes
@@ -722,7 +722,7 @@ Partial Public Class Converter
         End If
 
         ' Update ScriptCtrlID for PHR detail table script (if available and ScriptCtrlID is empty)
-        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 6 And m_TargetIntVer >= 6 And m_TargetPrdType = 2 Then
+        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 6 And m_TargetIntVer >= 6 And m_TargetPrdType = TargetProductType.Report Then
             ' Only attributes change in this pass, so ChildNodes is walked directly.
             For Each tNode As XmlNode In ProjNode.ChildNodes
                 If tNode.Name.ToLower() = "customscript" Then

@@ -228,8 +228,8 @@ Namespace pelleno.DraraRel
             End If
 
             ' v4.0 Upgrade: change FusionCharts Free to FusionCharts, PHP Thumbnailer Class to PHP Thumb Library
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Mobile Then
-                ' Version 4 step for mobile targets. FusionCharts Free is moved to the newer chart
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Report Then
+                ' Version 4 step for report targets. FusionCharts Free is moved to the newer chart
                 ' name, template and definition file, and PHP Thumbnailer Class is renamed as in
                 ' the PHP step. A Graphical entry has its ExtProject HoverColor cleared when it
                 ' equals #33C, a test that under Option Compare Text also matches #33c.
@@ -496,12 +496,12 @@ Namespace pelleno.DraraRel
             ' Declared outside the step and reset for each Graphical entry before that entry's
             ' ExtProject is read.
             Dim bHorizontal As Boolean = False
-            ' Version 6 step for web and mobile targets, run whatever the upgrade flags say. The
+            ' Version 6 step for web and report targets, run whatever the upgrade flags say. The
             ' first Graphical entry is kept as HorizontalMenu only when its first ExtProject has
             ' Orientation horizontal, in any case. With any other orientation, a missing or empty
             ' one, or no ExtProject at all, the entry is removed. Exit For ends the pass after
             ' that one entry.
-            If m_SourceIntVer < 6 And m_TargetIntVer >= 6 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Mobile) Then
+            If m_SourceIntVer < 6 And m_TargetIntVer >= 6 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                 For Each oChildNode As XmlNode In oNode.ChildNodes
                     s = oChildNode.Name.ToLower
                     If s = "extension" Then
@@ -529,8 +529,8 @@ Namespace pelleno.DraraRel
             End If
 
             ' Enable Gantt Chart extension
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 6 And m_TargetIntVer >= 6 And m_TargetPrdType = TargetProductType.Mobile Then
-                ' Mobile targets upgraded to version 6 or later get the first Gantt Chart entry
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 6 And m_TargetIntVer >= 6 And m_TargetPrdType = TargetProductType.Report Then
+                ' Report targets upgraded to version 6 or later get the first Gantt Chart entry
                 ' switched on. Nothing is created when there is no such entry.
                 For Each oChildNode As XmlNode In oNode.ChildNodes
                     s = oChildNode.Name.ToLower
@@ -581,11 +581,11 @@ Namespace pelleno.DraraRel
                 Next
             End If
 
-            ' Version 10 step for web and mobile targets. Names are lower-cased before the Select
+            ' Version 10 step for web and report targets. Names are lower-cased before the Select
             ' Case, so the three old captcha spellings are handled alike. bDateTimePicker ends
             ' true when a date picker entry exists after the pass, whether converted from
             ' JSCalendar or already named DateTimePicker.
-            If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Mobile) Then
+            If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                 Dim bUseReCaptcha As Boolean = False
                 Dim bDateTimePicker As Boolean = False
                 For Each oChildNode As XmlNode In oNode.ChildNodes
@@ -631,7 +631,7 @@ Namespace pelleno.DraraRel
                                 End If
                             Case "jscalendar"
                                 CType(oChildNode, XmlElement).SetAttribute("Name", "DateTimePicker")
-                                ' Mobile targets get an empty Template and web targets
+                                ' Report targets get an empty Template and web targets
                                 ' datetimepicker.zip. IIf returns Object, hence the ToString.
                                 CType(oChildNode, XmlElement).SetAttribute("Template", IIf(m_TargetPrdType = TargetProductType.Web, "datetimepicker.zip", "").ToString())
                                 CType(oChildNode, XmlElement).SetAttribute("XmlFile", "datetimepicker.xml")
@@ -641,10 +641,10 @@ Namespace pelleno.DraraRel
                         End Select
                     End If
                 Next
-                ' A mobile target with no date picker entry after the pass gets a new enabled
+                ' A report target with no date picker entry after the pass gets a new enabled
                 ' DateTimePicker entry. Its Template is empty, the same value the JSCalendar
-                ' conversion writes for mobile. Web targets never get one created here.
-                If Not bDateTimePicker And m_TargetPrdType = TargetProductType.Mobile Then
+                ' conversion writes for report targets. Web targets never get one created here.
+                If Not bDateTimePicker And m_TargetPrdType = TargetProductType.Report Then
                     Dim oNewExtNode As XmlElement
                     oNewExtNode = currentXmlDoc.CreateElement("Extension")
                     oNode.AppendChild(oNewExtNode)
@@ -656,8 +656,8 @@ Namespace pelleno.DraraRel
             End If
 
             ' Use new Brand in horizontal menu
-            If m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Mobile) Then
-                ' Version 11 step for web and mobile targets, run whatever the upgrade flags say.
+            If m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
+                ' Version 11 step for web and report targets, run whatever the upgrade flags say.
                 ' HorizontalMenu, matched ignoring case, is always removed; when it was enabled,
                 ' its settings are moved onto the project first. PHPExcel entries, also matched
                 ' ignoring case, become PhpSpreadsheet with a new template and definition file.

@@ -60,7 +60,7 @@ Partial Public Class Converter
 
         'Upgrade to version 9
         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 _
-                    And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                    And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
             ' Read before removal so the field loop can compare each FldDtFormat against it. XML
             ' attribute names are case-sensitive, so "defaultDateFormat" and "DefaultDateFormat"
             ' are different attributes: the old one is dropped, and the new one is set to "0"
@@ -127,7 +127,7 @@ Partial Public Class Converter
                                     ' Copies rather than moves the default: FldDefault keeps its
                                     ' value and FldDbDefault gets the same text. This step does
                                     ' not check the target version.
-                                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 3 And m_TargetPrdType = 1 Then
+                                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 3 And m_TargetPrdType = TargetProductType.Web Then
                                         DefValue = CType(FldChildNode, XmlElement).GetAttribute("FldDefault")
                                         If Not String.IsNullOrEmpty(DefValue) Then
                                             CType(FldChildNode, XmlElement).SetAttribute("FldDbDefault", DefValue)
@@ -142,7 +142,7 @@ Partial Public Class Converter
                                     ' FldTagValue0 and FldTagCaption0 both come from A,
                                     ' FldTagValue1 comes from B and FldTagCaption1 from Bee, each
                                     ' passed through RemoveQuote.
-                                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = 1 Then
+                                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Web Then
                                         FldTagValues = CType(FldChildNode, XmlElement).GetAttribute("FldTagValues")
                                         If Not String.IsNullOrEmpty(FldTagValues) Then
                                             If FldTagValues.EndsWith("|") Then FldTagValues = FldTagValues.Substring(0, FldTagValues.Length - 1)
@@ -192,7 +192,7 @@ Partial Public Class Converter
                                     End If
 
                                     If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 _
-                                                And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                                                And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                                         ' A missing or empty FldSort counts as unset and becomes
                                         ' "1". Any existing value, including "0", is kept.
                                         sSort = CType(FldChildNode, XmlElement).GetAttribute("FldSort")
@@ -202,7 +202,7 @@ Partial Public Class Converter
                                     End If
 
                                     If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 _
-                                        And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                                        And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                                         ' Maps each field's explicit date format onto the new
                                         ' scheme using the project default read above. A format
                                         ' equal to the old default becomes "0"; the six listed
@@ -234,7 +234,7 @@ Partial Public Class Converter
                                     ' resets FldDtFormat to "0", which the version 9 path does not
                                     ' do.
                                     If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 _
-                                         And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                                         And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                                         sValidate = CType(FldChildNode, XmlElement).GetAttribute("FldValidate")
                                         If sValidate = "USDATE" Or sValidate = "EURODATE" Then
                                             CType(FldChildNode, XmlElement).SetAttribute("FldValidate", "DATE")
@@ -248,7 +248,7 @@ Partial Public Class Converter
                                     sViewTemplate = CType(FldChildNode, XmlElement).GetAttribute("FldViewTemplate")
                                     If Not String.IsNullOrEmpty(sViewTemplate) Then
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 _
-                                                    And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                                                    And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                                             ' Text that is not a JSON object is replaced in the
                                             ' attribute by "{}". The original text is kept as a
                                             ' field-level CustomScript named ViewTemplate, keyed
@@ -275,7 +275,7 @@ Partial Public Class Converter
                                             End Try
                                         End If
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 _
-                                            And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                                            And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                                             ' Clears the apikey of a template whose id is
                                             ' "GoogleMaps" when it still holds the placeholder
                                             ' value; other ids and other keys are left as they
@@ -299,7 +299,7 @@ Partial Public Class Converter
                                         ' Prefix all standard extension names with @aspnetmaker or @phpmaker for version 14
                                         '
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 14 And m_TargetIntVer >= 14 _
-                                            And (m_TargetPrdType = 1) Then
+                                            And (m_TargetPrdType = TargetProductType.Web) Then
                                             ' Rewrites a standard view extension id into a scoped,
                                             ' lowercased name and copies it into "name". For id
                                             ' "Barcode" with an ASPX target, the id becomes "@",
@@ -388,7 +388,7 @@ Partial Public Class Converter
                                     ' Convert the color picker edit template to the prefixed extension with its default options
                                     '
                                     If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 14 And m_TargetIntVer >= 14 _
-                                        And (m_TargetPrdType = 1) Then
+                                        And (m_TargetPrdType = TargetProductType.Web) Then
                                         ' Replaces a colorpicker edit template with the scoped
                                         ' extension form. The id test uses "=" under Option
                                         ' Compare Text, so "ColorPicker" also matches, and the id

@@ -146,7 +146,7 @@ Namespace pelleno.DraraRel
 
             ' A missing attribute yields an empty string here, not "0". That is harmless, because
             ' the later test looks only for "1".
-            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 9 And Me.m_TargetIntVer >= 10 And Me.m_TargetPrdType = 1 Then
+            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 9 And Me.m_TargetIntVer >= 10 And Me.m_TargetPrdType = TargetProductType.Web Then
                 ' These changes apply to ASPNET V10.1 and later
                 CheckPasswordStrength = ProjNode.GetAttribute("CheckPasswordStrength")
                 ProjNode.RemoveAttribute("CheckPasswordStrength")
@@ -181,7 +181,7 @@ Namespace pelleno.DraraRel
                     Dim matchedProp As AGProperty
                     ' When a property exists, its value overrides any flag read from the project
                     ' attribute earlier, because this assignment runs later.
-                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 10 And Me.m_TargetIntVer >= 10 And (Me.m_TargetPrdType = 1 Or Me.m_TargetPrdType = 2) Then
+                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 10 And Me.m_TargetIntVer >= 10 And (Me.m_TargetPrdType = TargetProductType.Web Or Me.m_TargetPrdType = TargetProductType.Report) Then
                         'These changes apply to ASPNET V10.1 and later
                         matchedProp = propList.Find(Function(x) x.Id = "CheckPasswordStrength")
                         If matchedProp IsNot Nothing Then
@@ -291,7 +291,7 @@ Namespace pelleno.DraraRel
                             propList.Add(matchedProp)
                         End If
                     End If
-                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And (Me.m_TargetPrdType = 1 Or Me.m_TargetPrdType = 2) Then
+                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And (Me.m_TargetPrdType = TargetProductType.Web Or Me.m_TargetPrdType = TargetProductType.Report) Then
                         ' A rename is done as add-new-then-remove-old, carrying the old Value
                         ' object across. The renamed entry therefore moves to the end of the list.
                         matchedProp = propList.Find(Function(x) x.Id = "EncryptAdminDbUsernamePassword")
@@ -327,7 +327,7 @@ Namespace pelleno.DraraRel
                             End If
                         End If
                     End If
-                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 13 And Me.m_TargetIntVer >= 13 And (Me.m_TargetPrdType = 1 Or Me.m_TargetPrdType = 2) Then
+                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 13 And Me.m_TargetIntVer >= 13 And (Me.m_TargetPrdType = TargetProductType.Web Or Me.m_TargetPrdType = TargetProductType.Report) Then
                         ' Only the UseADOdb entry in the JSON list is removed. The UseADOdb
                         ' project attribute set earlier for PHP and PHR is not touched.
                         matchedProp = propList.Find(Function(x) x.Id = "UseADOdb")
@@ -400,7 +400,7 @@ Namespace pelleno.DraraRel
                     ' The theme colour renames must happen before the list is serialized below.
                     ' RenameProperty works on propList itself, and the group-colour names are
                     ' passed with "StartsWith" while the rest use "=".
-                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 14 And Me.m_TargetIntVer >= 14 And Me.m_TargetPrdType = 1 Then
+                    If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 14 And Me.m_TargetIntVer >= 14 And Me.m_TargetPrdType = TargetProductType.Web Then
                         ' These changes apply to ASPNET V15.0 and later
                         ' To distinguish it from PHP and ASPNET, we must check if it is ASPNET V15.0
                         RenameProperty(propList, "UseCssFlip", "UseRtlCss", "=")
@@ -471,7 +471,7 @@ Namespace pelleno.DraraRel
                 Next
             End If
 
-            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 10 And Me.m_TargetIntVer >= 10 And (Me.m_TargetPrdType = 1 Or Me.m_TargetPrdType = 2) Then
+            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 10 And Me.m_TargetIntVer >= 10 And (Me.m_TargetPrdType = TargetProductType.Web Or Me.m_TargetPrdType = TargetProductType.Report) Then
                 ' This and the next block require the target product type to be 1 or 2, in
                 ' addition to the upgrade flags.
                 Dim strLoginOption As String = String.Empty
@@ -490,7 +490,7 @@ Namespace pelleno.DraraRel
                 End If
             End If
 
-            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 11 And Me.m_TargetIntVer >= 11 And (Me.m_TargetPrdType = 1 Or Me.m_TargetPrdType = 2) Then
+            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 11 And Me.m_TargetIntVer >= 11 And (Me.m_TargetPrdType = TargetProductType.Web Or Me.m_TargetPrdType = TargetProductType.Report) Then
                 ' Only the path prefix is replaced, so a trailing part such as an extension is
                 ' kept. String.Replace here matches case exactly.
                 Dim scripts As String = String.Empty
@@ -567,7 +567,7 @@ Namespace pelleno.DraraRel
             End If
 
             ' Remove unused tag <Locale> in an .xpjs5 project
-            If Me.m_SourceIntVer < 14 And Me.m_TargetIntVer >= 14 And Me.m_TargetPrdType = 1 Then
+            If Me.m_SourceIntVer < 14 And Me.m_TargetIntVer >= 14 And Me.m_TargetPrdType = TargetProductType.Web Then
                 ' These changes apply to ASPNET V15.0 and later
                 ' To distinguish it from PHP and ASPNET, we must check if it is ASPNET V15.0
                 ' The matches are copied into a List first, so the removals do not end the walk.

@@ -75,7 +75,7 @@ Namespace pelleno.DraraRel
             End If
 
             '12-1-2014 option in 11.3 to remove gantt charts when convert to 12.1 project
-            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_SourcePrdType = 2 And Me.m_TargetPrdType = 1 Then
+            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_SourcePrdType = TargetProductType.Report And Me.m_TargetPrdType = TargetProductType.Web Then
                 Dim RemoveGanttNodes As XmlNodeList
                 ' The path is absolute, so oNode.ParentNode only provides the document to search.
                 ' Gantt tables removed here never reach the gantt-to-summary step later in the
@@ -99,7 +99,7 @@ Namespace pelleno.DraraRel
             ' OtherGenList is cleared on every conversion between product types, just as
             ' TblGenList is cleared for each table below.
             oNode.SetAttribute("OtherGenList", String.Empty)
-            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_TargetPrdType = 1 Then
+            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_TargetPrdType = TargetProductType.Web Then
                 '01-07-2014 set new version 12.1 list and chart export to desktop flag to 1
                 oNode.SetAttribute("ListExport", "1")
             End If
@@ -121,7 +121,7 @@ Namespace pelleno.DraraRel
                             ' This is the upgrade branch (into version 12 or later, to product
                             ' type 1). When it applies, the REPORT and other-table branches below
                             ' are not reached, so their TblReportType resets do not happen.
-                            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_TargetPrdType = 1 Then
+                            If Me.m_UpgradeRequired And Me.m_AllowUpgrade And Me.m_SourceIntVer < 12 And Me.m_TargetIntVer >= 12 And Me.m_TargetPrdType = TargetProductType.Web Then
                                 '01-07-2014 set new version 12.1 list and chart export to desktop flag to 1
                                 CType(oTblNode, XmlElement).SetAttribute("TblListExport", "1")
 
@@ -143,7 +143,7 @@ Namespace pelleno.DraraRel
                                 End If
 
                                 ' Field migration runs only when the source product type is 2.
-                                If m_SourcePrdType = 2 Then
+                                If m_SourcePrdType = TargetProductType.Report Then
                                     For Each oFieldNode As XmlNode In oTblNode.ChildNodes
                                         If LCase(oFieldNode.Name) = "field" Then
                                             '11-06-2011 moved from ConvertTable to ProcessProductType
@@ -293,9 +293,9 @@ Namespace pelleno.DraraRel
                                 ' Other reports get an empty type for product 1 or "summary" for
                                 ' product 2.
                                 If sTblReportType <> "custom" Then
-                                    If m_TargetPrdType = 1 Then
+                                    If m_TargetPrdType = TargetProductType.Web Then
                                         CType(oTblNode, XmlElement).SetAttribute("TblReportType", String.Empty)
-                                    ElseIf m_TargetPrdType = 2 Then
+                                    ElseIf m_TargetPrdType = TargetProductType.Report Then
                                         CType(oTblNode, XmlElement).SetAttribute("TblReportType", "summary")
                                     End If
                                 End If
@@ -304,9 +304,9 @@ Namespace pelleno.DraraRel
                                 ' Non-report tables get an empty report type for product 1 or
                                 ' "rpt" for product 2. Any other target product type leaves the
                                 ' attribute unchanged.
-                                If m_TargetPrdType = 1 Then
+                                If m_TargetPrdType = TargetProductType.Web Then
                                     CType(oTblNode, XmlElement).SetAttribute("TblReportType", String.Empty)
-                                ElseIf m_TargetPrdType = 2 Then
+                                ElseIf m_TargetPrdType = TargetProductType.Report Then
                                     CType(oTblNode, XmlElement).SetAttribute("TblReportType", "rpt")
                                 End If
                             End If
@@ -322,9 +322,9 @@ Namespace pelleno.DraraRel
                     Case "menu"
                         ' Second pass: each Menu child of the project gets MenuType set from the
                         ' target product type, with the same 1 and 2 rule as the tables.
-                        If m_TargetPrdType = 1 Then
+                        If m_TargetPrdType = TargetProductType.Web Then
                             CType(oChildNode, XmlElement).SetAttribute("MenuType", String.Empty)
-                        ElseIf m_TargetPrdType = 2 Then
+                        ElseIf m_TargetPrdType = TargetProductType.Report Then
                             CType(oChildNode, XmlElement).SetAttribute("MenuType", "Table")
                         End If
                 End Select
@@ -384,7 +384,7 @@ Namespace pelleno.DraraRel
                         ' With source product 2, MaxUploadSize from the registry replaces any
                         ' existing attribute. The SetRegValueToNode call that follows then does
                         ' nothing because the attribute now exists.
-                        If m_SourcePrdType = 2 And sKey = "MaxUploadSize" Then
+                        If m_SourcePrdType = TargetProductType.Report And sKey = "MaxUploadSize" Then
                             CType(oChildNode, XmlElement).SetAttribute(sKey, Convert.ToString(sKeyValue))
                         End If
                         SetRegValueToNode(CType(oChildNode, XmlElement), sKey, sKeyValue, sKeyKind)
@@ -537,7 +537,7 @@ Namespace pelleno.DraraRel
             Else
                 ' Only for target product type 2 is a second folder, the SourceFolder2 value, also
                 ' tried before False is returned.
-                If m_TargetPrdType = 2 Then
+                If m_TargetPrdType = TargetProductType.Report Then
                     'load MVC ext from IXRELIN folder
                     name = "SourceFolder2"
                     sValue = LoadRegValue(sType, sKey, name)

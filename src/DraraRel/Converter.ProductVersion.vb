@@ -71,7 +71,7 @@ Partial Public Class Converter
 
     Private Function GetProductType(ByVal sProduct As String) As Integer
         Select Case sProduct
-            Case "ASR", "PHR", "ASRX" : Return TargetProductType.Mobile
+            Case "ASR", "PHR", "ASRX" : Return TargetProductType.Report
             Case "DBAPP" : Return 3
             Case Else : Return TargetProductType.Web
         End Select

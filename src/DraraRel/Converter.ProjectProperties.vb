@@ -225,7 +225,7 @@ Namespace pelleno.DraraRel
             Dim xmlMenu As XmlElement
             ' Every Process block uses And, which evaluates all operands, so every field is read
             ' each time. The block runs only for sources below 2 and product types 1 or 2.
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                 Dim iMenuCount As Integer = 0
                 Dim xi As IEnumerator
                 xi = ProjNode.ChildNodes.GetEnumerator
@@ -261,7 +261,7 @@ Namespace pelleno.DraraRel
                                     xmlMenu.SetAttribute("MenuLevel", "0")
                                     ' Product type 1 takes visibility from the table's TblList
                                     ' flag, and type 2 takes it from TblGen.
-                                    If m_TargetPrdType = 1 Then
+                                    If m_TargetPrdType = TargetProductType.Web Then
                                         xmlMenu.SetAttribute("MenuShow", strTblList)
                                     Else
                                         xmlMenu.SetAttribute("MenuShow", strTblGen)
@@ -277,7 +277,7 @@ Namespace pelleno.DraraRel
 
             ' Runs after menu creation in the same call. Menus just created have no MenuIconClass,
             ' so the empty check skips them.
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                 Dim xi As IEnumerator
                 xi = ProjNode.ChildNodes.GetEnumerator
                 While xi.MoveNext
@@ -304,7 +304,7 @@ Namespace pelleno.DraraRel
         ''' </summary>
         Private Sub ProcessExport(ByRef ProjNode As XmlElement)
             ' Convert ExportHtml to table properties for v1
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = 1 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Web Then
                 ' This step has no target-version check. ExportHtml is copied to PrinterFriendly
                 ' only when it is non-empty, since GetAttribute returns an empty string for a
                 ' missing attribute. ExportHtml itself is left in place.
@@ -338,7 +338,7 @@ Namespace pelleno.DraraRel
                 End While
             End If
             ' Enable list export for v4
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = 1 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Web Then
                 ' These four project settings are overwritten unconditionally. Any value the file
                 ' already had is replaced.
                 ProjNode.SetAttribute("ListExport", "1")
@@ -368,7 +368,7 @@ Namespace pelleno.DraraRel
                 End While
             End If
             ' Disable ExportHtml for v9
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And m_TargetPrdType = 2 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And m_TargetPrdType = TargetProductType.Report Then
                 ' Turns HTML export off for the project and for each loaded table, whatever it was
                 ' before.
                 ProjNode.SetAttribute("ExportHtml", "0")
@@ -398,7 +398,7 @@ Namespace pelleno.DraraRel
         ''' up in a table. The display field is used as the link field.
         ''' </summary>
         Private Sub ProcessAutoSuggest(ByRef ProjNode As XmlElement)
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = 1 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Web Then
                 Dim xi As IEnumerator
                 Dim sTblLoaded As String
                 Dim sHtmlTag As String, sSelectType As String, sTagLnkTbl As String, sTagLnkFld As String, sDisplayFld As String, sParentSelect As String
@@ -463,7 +463,7 @@ Namespace pelleno.DraraRel
             Dim sFldName As String, sAutoFill As String
             ' Selects the same kind of lookup fields as ProcessAutoSuggest, but only those that
             ' name a parent field.
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = 1 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Web Then
                 xi = ProjNode.ChildNodes.GetEnumerator
                 While xi.MoveNext
                     Dim xn As XmlNode = CType(xi.Current, XmlNode)
@@ -522,7 +522,7 @@ Namespace pelleno.DraraRel
             End If
             ' When the source is below 2 and the target is 5 or higher, this block also sees the
             ' FldAutoFill flags set just above.
-            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 5 And m_TargetIntVer >= 5 And m_TargetPrdType = 1 Then
+            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 5 And m_TargetIntVer >= 5 And m_TargetPrdType = TargetProductType.Web Then
                 xi = ProjNode.ChildNodes.GetEnumerator
                 While xi.MoveNext
                     Dim xn As XmlNode = CType(xi.Current, XmlNode)

@@ -179,7 +179,7 @@ Partial Public Class Converter
 
 			' And binds tighter than Or, so this reads (internal version < 1 with type 1) or
 			' (internal version < 2 with type 2). Both flags must also be set.
-			If m_UpgradeRequired And m_AllowUpgrade And (m_SourceIntVer < 1 And m_TargetPrdType = 1 Or m_SourceIntVer < 2 And m_TargetPrdType = 2) Then
+			If m_UpgradeRequired And m_AllowUpgrade And (m_SourceIntVer < 1 And m_TargetPrdType = TargetProductType.Web Or m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Report) Then
 				' Version 1 introduces group column permissions
 				' program security needs to be separated into default and column group permissions
 				' EXEC+,,1,2:VIEW+,,3,4:DELETE,,1,2:UPDATE,,3,4
@@ -233,7 +233,7 @@ Partial Public Class Converter
 
 			sReturnVal = sSec
 			' Same version gate as AnonymousSecurity, so both methods convert the same projects.
-			If m_UpgradeRequired And m_AllowUpgrade And (m_SourceIntVer < 1 And m_TargetPrdType = 1 Or m_SourceIntVer < 2 And m_TargetPrdType = 2) Then
+			If m_UpgradeRequired And m_AllowUpgrade And (m_SourceIntVer < 1 And m_TargetPrdType = TargetProductType.Web Or m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Report) Then
 				' Version 1 introduces group column permissions
 				' program security needs to be separated into default and column group permissions
 				' EXEC+,,1,2:VIEW+,,3,4:DELETE,,1,2:UPDATE,,3,4
@@ -320,7 +320,7 @@ Partial Public Class Converter
 
 		Dim sValue As String
 
-		If (m_UpgradeRequired And m_AllowUpgrade) AndAlso m_SourceIntVer < 2 AndAlso (m_TargetPrdType = 1 OrElse m_TargetPrdType = 2) Then
+		If (m_UpgradeRequired And m_AllowUpgrade) AndAlso m_SourceIntVer < 2 AndAlso (m_TargetPrdType = TargetProductType.Web OrElse m_TargetPrdType = TargetProductType.Report) Then
 
 			sValue = ProjNode.GetAttribute("HeaderLogo")
 			sValue = LoadRegistry("Project", "HeaderLogo")

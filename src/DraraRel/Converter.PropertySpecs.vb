@@ -147,7 +147,7 @@ Partial Public Class Converter
         ' Runs only during an allowed, required upgrade from a source below version 2 to target
         ' type 1. GetTableInfo must already have run over the table nodes, or the count is 0 and
         ' nothing is added.
-        If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 2 And m_TargetPrdType = 1 Then
+        If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Web Then
             For i As Integer = 1 To m_MasterDetailCount
                 ' Elements come from currentXmlDoc, so that field must hold the document that owns
                 ' oNode; appending a node created by another XmlDocument throws.
@@ -420,7 +420,7 @@ Partial Public Class Converter
                     vNewParm = vOldParm
                     ' FldEdit is copied only during an allowed, required upgrade from a source
                     ' below version 1 to target type 1; otherwise the old value stays.
-                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 1 And m_TargetPrdType = 1 Then
+                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 1 And m_TargetPrdType = TargetProductType.Web Then
                         vNewParm = oNode.GetAttribute("FldEdit")
                     End If
 

@@ -346,7 +346,7 @@ Partial Public Class Converter
                             ' Applies only to sources below version 2. All three flags are set
                             ' together, and only on tables found to be multi-page; other tables
                             ' keep their attributes.
-                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = 1 Then
+                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Web Then
                                 If bMultiPage Then
                                     CType(tblNode, XmlElement).SetAttribute("TblMultiPageAdd", "1")
                                     CType(tblNode, XmlElement).SetAttribute("TblMultiPageEdit", "1")
@@ -370,7 +370,7 @@ Partial Public Class Converter
                             ' of the form caption=page into separate attributes. For example,
                             ' "\"Main=1\",\"Extra=2\"" gives TblPageCaption1="Main" and
                             ' TblPageCaption2="Extra".
-                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 3 And m_TargetIntVer >= 3 And m_TargetPrdType = 1 Then
+                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 3 And m_TargetIntVer >= 3 And m_TargetPrdType = TargetProductType.Web Then
                                 sLabels = CType(tblNode, XmlElement).GetAttribute("TblMultiPageLabels")
                                 If Not String.IsNullOrEmpty(sLabels) Then
                                     ' The split on commas ignores quotes, so a comma inside a
@@ -397,7 +397,7 @@ Partial Public Class Converter
                             ' Upgrades from below 9 to 9 or later join TblPageCaption1,
                             ' TblPageCaption2 and so on with "|". Collection stops at the first
                             ' missing or empty number, so captions after a gap are not included.
-                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And m_TargetPrdType = 1 Then
+                            If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And m_TargetPrdType = TargetProductType.Web Then
                                 Dim sCaptions As String = ""
                                 Dim iPage As Integer = 1
                                 sCaption = CType(tblNode, XmlElement).GetAttribute("TblPageCaption" & iPage)
@@ -446,7 +446,7 @@ Partial Public Class Converter
         Dim sSrchType As String
         ' Applies only to upgrades from below version 4 to version 4 or later, with product type 1
         ' and both upgrade flags set.
-        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = 1 Then
+        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 4 And m_TargetIntVer >= 4 And m_TargetPrdType = TargetProductType.Web Then
             For Each dbNode As XmlNode In ProjNode.ChildNodes
                 If dbNode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbNode.ChildNodes

@@ -82,7 +82,7 @@ Partial Public Class Converter
     ''' </summary>
     Private Enum TargetProductType
         Web = 1
-        Mobile = 2
+        Report = 2
     End Enum
 
     Public Class AGProperty

@@ -50,7 +50,7 @@ Partial Public Class Converter
     Private Sub ProcessUserLevels(ByRef ProjNode As XmlElement)
         ' Returns early unless an allowed upgrade goes from below version 5 to 5 or later for
         ' product type 1; every change below depends on that.
-        If Not m_UpgradeRequired OrElse Not m_AllowUpgrade OrElse Not m_SourceIntVer < 5 OrElse Not m_TargetIntVer >= 5 OrElse Not m_TargetPrdType = 1 Then
+        If Not m_UpgradeRequired OrElse Not m_AllowUpgrade OrElse Not m_SourceIntVer < 5 OrElse Not m_TargetIntVer >= 5 OrElse Not m_TargetPrdType = TargetProductType.Web Then
             Return
         End If
         Dim noUserLevelCompat As String = ProjNode.GetAttribute("NoUserLevelCompat")
@@ -265,7 +265,7 @@ Partial Public Class Converter
                                 CType(tblNode, XmlElement).SetAttribute("TblRptShowDetails", "1")
                             End If
                         End If
-                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 9 AndAlso m_TargetIntVer >= 9 AndAlso m_TargetPrdType = 2 Then
+                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 9 AndAlso m_TargetIntVer >= 9 AndAlso m_TargetPrdType = TargetProductType.Report Then
                             ' show compact footer available for mobile report
                             CType(tblNode, XmlElement).SetAttribute("ShowCompactSummaryFooter", "1")
                         End If
@@ -321,7 +321,7 @@ Partial Public Class Converter
                                 End If
                             Next
                         End If
-                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 9 AndAlso m_TargetIntVer >= 9 AndAlso (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 9 AndAlso m_TargetIntVer >= 9 AndAlso (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
                             'inline delete & modal search setting are set to local
                             Dim tblUseGlobal As String = CType(tblNode, XmlElement).GetAttribute("TblUseGlobal")
                             Dim tblType As String = CType(tblNode, XmlElement).GetAttribute("TblType")
@@ -334,7 +334,7 @@ Partial Public Class Converter
                                 CType(tblNode, XmlElement).SetAttribute("TblModalSearch", IIf(ModalSearch = "1", "1", "0").ToString())
                             End If
                         End If
-                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 12 AndAlso m_TargetIntVer >= 12 AndAlso m_TargetPrdType = 1 Then
+                        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 12 AndAlso m_TargetIntVer >= 12 AndAlso m_TargetPrdType = TargetProductType.Web Then
                             'set default report type
                             Dim reportType As String = CType(tblNode, XmlElement).GetAttribute("TblReportType")
                             Dim tblType As String = CType(tblNode, XmlElement).GetAttribute("TblType")
@@ -366,7 +366,7 @@ Partial Public Class Converter
         ' Detail add and edit mirror the grid add and edit settings, normalized so that anything
         ' but "1" becomes "0", e.g. a blank TblGridAdd gives TblDetailAdd "0"; unlike
         ' ProcessUserLevels, this applies to every table, not only loaded ones.
-        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 5 AndAlso m_TargetIntVer >= 5 AndAlso m_TargetPrdType = 1 Then
+        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 5 AndAlso m_TargetIntVer >= 5 AndAlso m_TargetPrdType = TargetProductType.Web Then
             For Each dbnode As XmlNode In ProjNode.ChildNodes
                 If dbnode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbnode.ChildNodes
@@ -388,7 +388,7 @@ Partial Public Class Converter
         End If
         ' A separate check, so an upgrade from below 5 to 6 or later runs both blocks, and every
         ' table ends up with TblDetailView "1".
-        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 6 AndAlso m_TargetIntVer >= 6 AndAlso m_TargetPrdType = 1 Then
+        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 6 AndAlso m_TargetIntVer >= 6 AndAlso m_TargetPrdType = TargetProductType.Web Then
             For Each dbnode As XmlNode In ProjNode.ChildNodes
                 If dbnode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbnode.ChildNodes
@@ -401,7 +401,7 @@ Partial Public Class Converter
         End If
     End Sub
     Private Sub ProcessCrosstab(ByRef ProjNode As XmlElement)
-        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 8 AndAlso m_TargetIntVer >= 8 AndAlso m_TargetPrdType = 2 Then
+        If m_UpgradeRequired AndAlso m_AllowUpgrade AndAlso m_SourceIntVer < 8 AndAlso m_TargetIntVer >= 8 AndAlso m_TargetPrdType = TargetProductType.Report Then
             For Each dbnode As XmlNode In ProjNode.ChildNodes
                 If dbnode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbnode.ChildNodes

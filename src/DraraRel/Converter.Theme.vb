@@ -25,7 +25,7 @@ Partial Public Class Converter
         ' Legacy colour migration. ApplicationTheme is forced to "Custom", then each old attribute
         ' is copied to its newer Theme name only when it holds a value. Missing old values leave
         ' the new attributes untouched rather than blanking them.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 2 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 2 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
             sValue = "Custom"
             ProjNode.SetAttribute("ApplicationTheme", sValue)
 
@@ -53,7 +53,7 @@ Partial Public Class Converter
             ' For type 2, an empty header colour falls back to a fixed default, so the new header
             ' attribute is always written. For type 1, an empty value means no header attribute is
             ' written here.
-            If String.IsNullOrEmpty(sValue) And m_TargetPrdType = 2 Then
+            If String.IsNullOrEmpty(sValue) And m_TargetPrdType = TargetProductType.Report Then
                 sValue = "#FF6600"
             End If
             If Not String.IsNullOrEmpty(sValue) Then
@@ -72,7 +72,7 @@ Partial Public Class Converter
                 ProjNode.SetAttribute("ThemeSiteBodyBackColor", sValue)
             End if
             sValue = ProjNode.GetAttribute("FooterColor")
-            If String.IsNullOrEmpty(sValue) And m_TargetPrdType = 2 Then
+            If String.IsNullOrEmpty(sValue) And m_TargetPrdType = TargetProductType.Report Then
                 sValue = "#FF6600"
             End If
             If Not String.IsNullOrEmpty(sValue) Then
@@ -165,7 +165,7 @@ Partial Public Class Converter
         ' Only for type 1 coming from below version 3. The first block has already set
         ' ApplicationTheme to "Custom" when the source was below 2, so such projects look for
         ' Custom.xml here before falling back to the registry's project theme name.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 3 And m_TargetPrdType = 1 Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 3 And m_TargetPrdType = TargetProductType.Web Then
             'changes for the 10.0 theming model. select indicator color changes based on the theme selected.  this is set by theme.  read the selected menu theme.  
             sValue = ProjNode.GetAttribute("ApplicationTheme")
             ' An empty theme name stays empty, so the path tested below ends in a backslash and
@@ -247,7 +247,7 @@ Partial Public Class Converter
         ' For type 2 only, report grouping, summary, page total, grand total and column colours
         ' are copied to their Theme-prefixed names. Each is copied only when the old attribute has
         ' a value.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 2 And m_TargetPrdType = 2 Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 2 And m_TargetPrdType = TargetProductType.Report Then
             sValue = ProjNode.GetAttribute("RptGrpColor1")
             If Not String.IsNullOrEmpty(sValue) Then
                 ProjNode.SetAttribute("ThemeRptGrpColor1", sValue)
@@ -298,7 +298,7 @@ Partial Public Class Converter
         End If
         
         'bootstrap theming and changes to remove undocumented properties in 10.2
-        If m_SourceIntVer < 6 And m_TargetIntVer >= 6 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+        If m_SourceIntVer < 6 And m_TargetIntVer >= 6 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
             ' Runs without the upgrade flags. A missing BodySize becomes an empty string so the
             ' ToLower and EndsWith calls below always have a string to work on.
             sValue = ProjNode.GetAttribute("BodySize")
@@ -453,7 +453,7 @@ Partial Public Class Converter
         ' contains "@". Every "@" becomes "$", so "darken(@brand-primary, 10%)" becomes
         ' "darken($brand-primary, 10%)". Writes go through SetProjectProperty rather than
         ' SetAttribute.
-        if m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) then
+        if m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) then
             'load theme sttings from bootstrap.xml thme
             Dim sXMLFile As String = LoadRegistry("General", "ThemeFolder") & "\bootstrap.xml"
             If System.IO.File.Exists(sXMLFile) Then
@@ -508,7 +508,7 @@ Partial Public Class Converter
         end if
         ' Has no source version check, so it runs on every upgrade for types 1 and 2. Its file
         ' loads also need a target of version 10 or above.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
             'changes for the 16.2 theming model. Bootstrap 4.
             'upgrade v15 theme to the level for 16 with a theme update.
             'update the theme properties for the upgrade to 16
@@ -599,7 +599,7 @@ Partial Public Class Converter
         ' Runs without the upgrade flags for type 2 at target 10 or above. It replaces the
         ' dashboard colour with "#ECF0F5" only when the project already has a value, so an empty
         ' one stays empty.
-        If m_TargetIntVer >= 10 And m_TargetPrdType = 2 then
+        If m_TargetIntVer >= 10 And m_TargetPrdType = TargetProductType.Report then
             sValue = GetProjectProperty(ProjNode, "ThemeDashboardBackColor")
             If Not String.IsNullOrEmpty(sValue) Then
                 SetProjectProperty(ProjNode, "ThemeDashboardBackColor", "#ECF0F5")
@@ -609,7 +609,7 @@ Partial Public Class Converter
         ' BodySize becomes a scale in eighths. num*2\4 is integer division, which equals num
         ' halved and rounded down, and the result is multiplied by 0.125. "16" gives 32\4 = 8 and
         ' 8*0.125 = 1; "14" gives 0.875; "13" gives 6 and 0.75, the same as "12".
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = 1 Or m_TargetPrdType = 2) Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = TargetProductType.Web Or m_TargetPrdType = TargetProductType.Report) Then
             'defaul BodySize is now 12, need px to do the calculations for table padding and increased cell padding.
             sValue = ProjNode.GetAttribute("BodySize")
             Dim num As Integer = 0
@@ -746,7 +746,7 @@ Partial Public Class Converter
         End If
         ' Type 1 projects crossing version 12 get the fixed values 900 and 950 for the main header
         ' and main sidebar z-index properties.
-        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 12 And m_TargetIntVer >= 12 And m_TargetPrdType = 1 Then
+        If m_UpgradeRequired = True And m_AllowUpgrade = True And m_SourceIntVer < 12 And m_TargetIntVer >= 12 And m_TargetPrdType = TargetProductType.Web Then
             'Adminlte theme columns center
             SetProjectProperty(ProjNode, "ThemeZindexMainHeader", "900")
             SetProjectProperty(ProjNode, "ThemeZindexMainSidebar", "950")

@@ -302,7 +302,7 @@ Namespace pelleno.DraraRel
                         ' The related project is only used when its file exists and the target
                         ' internal version is 12 or more with product type 1; otherwise the main
                         ' file is converted alone.
-                        If File.Exists(sImportFile) And (m_TargetIntVer >= 12 And m_TargetPrdType = 1) Then
+                        If File.Exists(sImportFile) And (m_TargetIntVer >= 12 And m_TargetPrdType = TargetProductType.Web) Then
                             ' The same file is loaded twice so that converting and importing from
                             ' one copy leaves the other copy untouched for writing back.
                             oXmlRelatedDocImport = New XmlDocument
