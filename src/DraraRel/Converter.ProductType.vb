@@ -3,14 +3,10 @@ Option Compare Text
 Imports System.Collections.Generic
 Imports System.Xml
 Imports System.IO
-Imports pelleno.CodeConvert
-Imports cyratix
 Imports System.Text.RegularExpressions
 Imports Newtonsoft
 Imports Newtonsoft.Json
 Imports Microsoft.Win32
-Imports pelleno.Parser.MultilineLambdaParser
-Imports pelleno.Parser.StatementLambdaParser
 
 Namespace pelleno.DraraRel
 

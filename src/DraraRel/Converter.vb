@@ -79,7 +79,7 @@ Namespace pelleno.DraraRel
         ''' than for an exception.
         ''' </summary>
         Private Function AddSystemDSN(ByVal DSName As String, ByVal DBPath As String, ByVal DBUID As String, ByVal DBPwd As String) As String
-            Dim DRName As String, ErrCode As Integer, ErrLen As Integer, ErrMsg As StringBuilder, ErrTot As Integer, RetVal As Integer, RetVal2 As Boolean, DSKeyString As String, Result As String
+            Dim DRName As String, ErrCode As Integer, ErrLen As Integer, ErrMsg As StringBuilder, ErrTot As Integer, RetVal2 As Boolean, DSKeyString As String, Result As String
             DRName = "Microsoft Access Driver (*.mdb)"
             ' The extension decides the driver name: "data.MDB" gives ".mdb" and the mdb-only
             ' driver, while "data.accdb" or a path with no extension selects the combined
