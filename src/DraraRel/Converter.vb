@@ -49,15 +49,6 @@ Namespace pelleno.DraraRel
         Dim m_TargetMjVer As Integer
         Dim m_TargetMnVer As Integer
         '
-        '*** Array of product versions ***
-        '
-        '
-        '*** Array of Property specification ***
-        '
-        '
-        '*** AppGen properties (15.0.7) ***
-        '
-        '
         '*** Master-detail support (15.7.0) ***
         '
         ''' <summary>
