@@ -101,7 +101,7 @@ Namespace pelleno.DraraRel
                 ' among the subkeys of HKLM\SOFTWARE\ODBC\odbc.ini.
                 odbcKey = Global.Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\odbc.ini")
 
-                Dim allDSN As [String]
+                Dim allDSN As String
                 Dim dsnFound As Boolean
 
                 dsnFound = False
