@@ -458,11 +458,8 @@ Namespace pelleno.DraraRel
             Dim oNode As XmlNode
             For Each oNode In nodelist
                 Dim sTblLoaded As String = CType(oNode, XmlElement).GetAttribute("TblLoaded")
-                Dim sNodeTblName As String = CType(oNode, XmlElement).GetAttribute("TblName")
                 Dim sTblGen As String = CType(oNode, XmlElement).GetAttribute("TblGen")
-                Dim sTblType As String = CType(oNode, XmlElement).GetAttribute("TblType")
                 Dim sTblReportType As String = CType(oNode, XmlElement).GetAttribute("TblReportType")
-                Dim TblRptSrc As String = CType(oNode, XmlElement).GetAttribute("TblRptSrc")
                 ' Only loaded, generated tables have their references updated. Dashboard items are
                 ' searched only in tables whose report type is "dashboard", in any case.
                 If sTblLoaded = "1" And sTblGen = "1" Then
@@ -502,7 +499,6 @@ Namespace pelleno.DraraRel
                 Select Case sNodeName
                     Case "extension"
                         Dim sExtName As String = CType(oChildNode, XmlElement).GetAttribute("Name")
-                        Dim sExtTempl As String = CType(oChildNode, XmlElement).GetAttribute("Template")?.ToLower()
                         ' The file name is lowercased before the existence check.
                         Dim sExtFile As String = CType(oChildNode, XmlElement).GetAttribute("XmlFile")?.ToLower()
                         If Not ExtensionFileExist(sExtFile) Then

@@ -698,10 +698,7 @@ Convert_Failed:
                     For Each oSaveChieldNode As XmlNode In oChildNode.ChildNodes
                         If oSaveChieldNode.Name.ToLower = "table" Then
                             Dim sTblName = CType(oSaveChieldNode, XmlElement).GetAttribute("TblName")
-                            Dim sTblType = CType(oSaveChieldNode, XmlElement).GetAttribute("TblType")
-                            Dim sTblLoaded = CType(oSaveChieldNode, XmlElement).GetAttribute("TblLoaded")
                             Dim sTblGen = CType(oSaveChieldNode, XmlElement).GetAttribute("TblGen")
-                            Dim sTblReportType = CType(oSaveChieldNode, XmlElement).GetAttribute("TblReportType")
                             ' Only tables generated in the save copy are candidates.
                             If sTblGen = "1" Then
                                 ' A same-named table in the converted import copy that is also
