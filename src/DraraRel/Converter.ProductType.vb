@@ -278,9 +278,7 @@ Namespace pelleno.DraraRel
 
                                     CType(oTblNode, XmlElement).SetAttribute("TblGen", "0")
                                     'remove redundant field defintion for universal tables look like upgrade issue
-                                    Dim fldnl As XmlNodeList
-                                    fldnl = oTblNode.SelectNodes("Field[@FldDrillParameter='1']")
-                                    For Each fldnode As XmlElement In fldnl
+                                    For Each fldnode As XmlElement In oTblNode.SelectNodes("Field[@FldDrillParameter='1']")
                                         fldnode.SetAttribute("FldDrillParameter", "0")
                                     Next
                                 End If
@@ -495,8 +493,7 @@ Namespace pelleno.DraraRel
         Private Function RemoveUnusedExtensions(ByRef oNode As XmlElement) As Boolean
             Dim extlist As New List(Of String)
             For Each oChildNode As XmlNode In oNode.ChildNodes
-                Dim sNodeName As String = oChildNode.Name.ToLower()
-                Select Case sNodeName
+                Select Case oChildNode.Name.ToLower()
                     Case "extension"
                         Dim sExtName As String = CType(oChildNode, XmlElement).GetAttribute("Name")
                         ' The file name is lowercased before the existence check.

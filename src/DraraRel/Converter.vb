@@ -614,8 +614,7 @@ Convert_Failed:
                             '
                             If sTblLoaded = "0" Or (sTblGen = "0" And sTblType <> "REPORT" And sTblType <> "LINKTABLE") Then
                                 Dim bSkip = True
-                                Dim oChildNoteList = oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc=" & XPathLiteral(sTblName) & "]")
-                                For Each oChildNote As XmlNode In oChildNoteList
+                                For Each oChildNote As XmlNode In oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc=" & XPathLiteral(sTblName) & "]")
                                     Dim sChildTblType = CType(oChildNote, XmlElement).GetAttribute("TblType")
                                     Dim sChildTblGen = CType(oChildNote, XmlElement).GetAttribute("TblGen")
                                     If sChildTblGen = "1" And sChildTblType = "REPORT" Then
