@@ -101,15 +101,15 @@ Namespace pelleno.DraraRel
                 ' among the subkeys of HKLM\SOFTWARE\ODBC\odbc.ini.
                 odbcKey = Global.Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\odbc.ini")
 
-                Dim allDSN As String
+                Dim dsnName As String
                 Dim dsnFound As Boolean
 
                 dsnFound = False
 
-                For Each allDSN In odbcKey.GetSubKeyNames()
+                For Each dsnName In odbcKey.GetSubKeyNames()
                     ' Under Option Compare Text this match ignores case, so "Sales" finds a key
                     ' named "SALES".
-                    If allDSN = DSName Then
+                    If dsnName = DSName Then
                         dsnFound = True
                         Exit For
                     End If
