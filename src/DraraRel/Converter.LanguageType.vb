@@ -95,10 +95,10 @@ Namespace pelleno.DraraRel
             If m_SourceLangType = m_TargetLangType Then Return True
 
             Dim oChildNode As Xml.XmlNode
-            Dim sNodeName, sConnstr, sDBName, sDBMSName, sDBType, sDBConnectionMethod, sDBHost, sDBPort, sDBUID, sDBPwd As String
+            Dim sNodeName, sConnstr, sDBName, sDBType, sDBConnectionMethod, sDBHost, sDBPort, sDBUID, sDBPwd As String
             Dim aTokens() As String
             Dim aElements() As String
-            Dim sToken, sValue, sName, sTemplate, sXMLFile As String
+            Dim sToken, sValue, sName As String
 
             ' Defaults keep every later comparison and concatenation working when the project has
             ' no database element.
@@ -117,7 +117,6 @@ Namespace pelleno.DraraRel
                 sNodeName = oChildNode.Name.ToLower
                 If sNodeName = "database" Then
                     sDBType = CType(oChildNode, Xml.XmlElement).GetAttribute("DBType")?.ToLower
-                    sDBMSName = CType(oChildNode, Xml.XmlElement).GetAttribute("DBDBMSName")?.ToLower
                     sConnstr = CType(oChildNode, Xml.XmlElement).GetAttribute("DBConnstr")
                     sDBName = CType(oChildNode, Xml.XmlElement).GetAttribute("DBName")
                     sDBConnectionMethod = CType(oChildNode, Xml.XmlElement).GetAttribute("DBConnectionMethod")
@@ -414,8 +413,6 @@ Namespace pelleno.DraraRel
                     ' GetAttribute returns an empty string when the attribute is missing, so a
                     ' nameless extension matches none of the cases below.
                     sName = CType(oChildNode, Xml.XmlElement).GetAttribute("Name")?.ToLower
-                    sTemplate = CType(oChildNode, Xml.XmlElement).GetAttribute("Template")?.ToLower
-                    sXMLFile = CType(oChildNode, Xml.XmlElement).GetAttribute("XmlFile")?.ToLower
                     ' Captcha extensions from any platform are renamed to the target's own captcha
                     ' package; any other target code leaves the element unchanged.
                     If sName = "aspcaptcha" Or sName = "aspnetcaptcha" Or sName = "captcha" Then

@@ -350,12 +350,10 @@ Partial Public Class Converter
 	''' </summary>
 	Private Sub ProcessCompat(ByRef ProjNode As XmlElement)
 
-		Dim sAppCompat As String
 		Dim sPrgLang As String
 
 		If (m_UpgradeRequired And m_AllowUpgrade) AndAlso m_SourceIntVer < 5 AndAlso (m_TargetProduct = "ASRX") Then
 
-			sAppCompat = ProjNode.GetAttribute("AppCompat")
 			sPrgLang = ProjNode.GetAttribute("ProgramLanguage")
 			If sPrgLang = "VB" Then
 				ProjNode.SetAttribute("AppHeader", "layout.vbhtml")

@@ -364,7 +364,6 @@ Partial Public Class Converter
             Dim vNewParm As String = ""
             Dim prpName As String = oPrp.ewPrpName
             Dim paramFound As Boolean = True 'Set to false if parameter is newly added in version 5 and needs to be initialized from LoadValue function
-            Dim vTargetValue As String = ""
             Select Case prpName.ToLower
                 Case "defaultdateformat"
                     vNewParm = ConvertDefaultDateFormat(vOldParm)
