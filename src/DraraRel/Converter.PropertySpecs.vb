@@ -10,7 +10,6 @@ Partial Public Class Converter
 
 #Region "Class Variables"
 
-    Private ewPrpDefaultValue As String = ""
     ''' <summary>
     ''' Backing field for oCodeBase; it stays Nothing until the property getter first runs.
     ''' </summary>
