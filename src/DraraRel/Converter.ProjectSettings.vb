@@ -28,7 +28,7 @@ Partial Public Class Converter
 		Dim sUserId As String
 		Dim sPwd As String
 		Dim sDBMSName As String
-		Dim bTrustedConn As String
+		Dim sTrustedConn As String
 		Dim sSvrName As String
 
 		sDBType = GetAttributeValue("Database", "DBType")
@@ -47,12 +47,12 @@ Partial Public Class Converter
 					RegPath = "Software\ODBC\ODBC.INI\" & sDBName
 					sInitCat = LoadRegValue("HKLM", RegPath, "Database")
 					sSvrName = LoadRegValue("HKLM", RegPath, "Server")
-					bTrustedConn = LoadRegValue("HKLM", RegPath, "Trusted_Connection")
+					sTrustedConn = LoadRegValue("HKLM", RegPath, "Trusted_Connection")
 
 					sConnStr = "Initial Catalog=" & sInitCat & ";Data Source=" & sSvrName & ";"
 					' Under Option Compare Text this match ignores case, so "Yes" also selects
 					' integrated security; otherwise the stored user ID and password are used.
-					If bTrustedConn = "YES" Then
+					If sTrustedConn = "YES" Then
 						sConnStr = sConnStr & "Integrated Security=SSPI;"
 					Else
 						sConnStr = sConnStr & "User ID=" & sUserId & ";Password=" & sPwd & ";"
