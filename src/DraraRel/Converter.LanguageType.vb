@@ -510,10 +510,10 @@ Namespace pelleno.DraraRel
                 If sNodeName = "customscript" Then
                     ' Custom scripts are rebuilt in place; the script text is the first child node
                     ' of the element.
-                    Dim sScriptType, sCodeType, sL1Key, sScript, sScriptLanguage, sScriptL1Key As String
+                    Dim sScriptType, sCodeType, sScriptName, sScript, sScriptLanguage, sScriptL1Key As String
                     sScriptType = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptType")
                     sCodeType = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptCodeType")
-                    sL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptName")
+                    sScriptName = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptName")
                     sScriptLanguage = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptLanguage")
                     sScriptL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptL1Key")
                     sScript = If(oChildNode.ChildNodes(0)?.InnerText, "")
@@ -521,7 +521,7 @@ Namespace pelleno.DraraRel
                     ' the old text passed through CommentCodes; client and template scripts keep
                     ' their text as is.
                     If sScriptType.ToLower = "server" Then
-                        sScript = LoadCodeBase(sScriptType, sCodeType, sL1Key) & CommentCodes(sScript)
+                        sScript = LoadCodeBase(sScriptType, sCodeType, sScriptName) & CommentCodes(sScript)
                     End If
 
                     If m_TargetLangType = 3 Then
