@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports System
+Imports System.Data.OleDb
 Imports System.IO
 Imports Newtonsoft.Json
 
@@ -53,7 +54,7 @@ Namespace pelleno.DraraRel
                         ' version below 2, or when staying on XML; VB's And/Or evaluate both sides
                         ' but all operands are plain comparisons.
                         If (m_TargetProduct = "ASR" And m_SourceProduct = "ASR" And m_SourceMjVer < 2) Or (m_TargetProduct = "XML" And m_SourceProduct = "XML") Then
-                            If iFieldType = 7 Or iFieldType = 133 Or iFieldType = 134 Or iFieldType = 135 Then ' date/time field
+                            If iFieldType = OleDbType.Date Or iFieldType = OleDbType.DBDate Or iFieldType = OleDbType.DBTime Or iFieldType = OleDbType.DBTimeStamp Then ' date/time field
                                 ConvertFieldDate(CType(oChildNode, Xml.XmlElement))
                             End If
                         End If
