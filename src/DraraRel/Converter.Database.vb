@@ -254,8 +254,7 @@ Partial Public Class Converter
                         If File.Exists(sDBPhyPath) Then
                             ' The modal prompt appears once for each ACCESS entry and halts the
                             ' conversion until the user answers.
-                            Dim result As DialogResult = MessageBox.Show("ASP.NET Core app uses ODBC for Microsoft Access. Do you want to " & sText2 & " now?", "Create system DSN", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-                            If result = DialogResult.Yes Then
+                            If MessageBox.Show("ASP.NET Core app uses ODBC for Microsoft Access. Do you want to " & sText2 & " now?", "Create system DSN", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                                 ' An empty or null return from AddSystemDSN means success; any
                                 ' other text is shown to the user as the reason for failure.
                                 Dim sError As String = AddSystemDSN(sSystemDSN, sDBPhyPath, sDBUID, sDBPwd)
