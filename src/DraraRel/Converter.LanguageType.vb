@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports System
+Imports System.Data.OleDb
 Imports System.IO
 Imports Newtonsoft.Json
 
@@ -53,7 +54,7 @@ Namespace pelleno.DraraRel
                         ' version below 2, or when staying on XML; VB's And/Or evaluate both sides
                         ' but all operands are plain comparisons.
                         If (m_TargetProduct = "ASR" And m_SourceProduct = "ASR" And m_SourceMjVer < 2) Or (m_TargetProduct = "XML" And m_SourceProduct = "XML") Then
-                            If iFieldType = 7 Or iFieldType = 133 Or iFieldType = 134 Or iFieldType = 135 Then ' date/time field
+                            If iFieldType = OleDbType.Date Or iFieldType = OleDbType.DBDate Or iFieldType = OleDbType.DBTime Or iFieldType = OleDbType.DBTimeStamp Then ' date/time field
                                 ConvertFieldDate(CType(oChildNode, Xml.XmlElement))
                             End If
                         End If
@@ -95,10 +96,10 @@ Namespace pelleno.DraraRel
             If m_SourceLangType = m_TargetLangType Then Return True
 
             Dim oChildNode As Xml.XmlNode
-            Dim sNodeName, sConnstr, sDBName, sDBMSName, sDBType, sDBConnectionMethod, sDBHost, sDBPort, sDBUID, sDBPwd As String
+            Dim sNodeName, sConnstr, sDBName, sDBType, sDBConnectionMethod, sDBHost, sDBPort, sDBUID, sDBPwd As String
             Dim aTokens() As String
             Dim aElements() As String
-            Dim sToken, sValue, sName, sTemplate, sXMLFile As String
+            Dim sToken, sValue, sName As String
 
             ' Defaults keep every later comparison and concatenation working when the project has
             ' no database element.
@@ -117,7 +118,6 @@ Namespace pelleno.DraraRel
                 sNodeName = oChildNode.Name.ToLower
                 If sNodeName = "database" Then
                     sDBType = CType(oChildNode, Xml.XmlElement).GetAttribute("DBType")?.ToLower
-                    sDBMSName = CType(oChildNode, Xml.XmlElement).GetAttribute("DBDBMSName")?.ToLower
                     sConnstr = CType(oChildNode, Xml.XmlElement).GetAttribute("DBConnstr")
                     sDBName = CType(oChildNode, Xml.XmlElement).GetAttribute("DBName")
                     sDBConnectionMethod = CType(oChildNode, Xml.XmlElement).GetAttribute("DBConnectionMethod")
@@ -414,8 +414,6 @@ Namespace pelleno.DraraRel
                     ' GetAttribute returns an empty string when the attribute is missing, so a
                     ' nameless extension matches none of the cases below.
                     sName = CType(oChildNode, Xml.XmlElement).GetAttribute("Name")?.ToLower
-                    sTemplate = CType(oChildNode, Xml.XmlElement).GetAttribute("Template")?.ToLower
-                    sXMLFile = CType(oChildNode, Xml.XmlElement).GetAttribute("XmlFile")?.ToLower
                     ' Captcha extensions from any platform are renamed to the target's own captcha
                     ' package; any other target code leaves the element unchanged.
                     If sName = "aspcaptcha" Or sName = "aspnetcaptcha" Or sName = "captcha" Then
@@ -513,10 +511,10 @@ Namespace pelleno.DraraRel
                 If sNodeName = "customscript" Then
                     ' Custom scripts are rebuilt in place; the script text is the first child node
                     ' of the element.
-                    Dim sScriptType, sCodeType, sL1Key, sScript, sScriptLanguage, sScriptL1Key As String
+                    Dim sScriptType, sCodeType, sScriptName, sScript, sScriptLanguage, sScriptL1Key As String
                     sScriptType = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptType")
                     sCodeType = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptCodeType")
-                    sL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptName")
+                    sScriptName = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptName")
                     sScriptLanguage = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptLanguage")
                     sScriptL1Key = CType(oChildNode, Xml.XmlElement).GetAttribute("ScriptL1Key")
                     sScript = If(oChildNode.ChildNodes(0)?.InnerText, "")
@@ -524,7 +522,7 @@ Namespace pelleno.DraraRel
                     ' the old text passed through CommentCodes; client and template scripts keep
                     ' their text as is.
                     If sScriptType.ToLower = "server" Then
-                        sScript = LoadCodeBase(sScriptType, sCodeType, sL1Key) & CommentCodes(sScript)
+                        sScript = LoadCodeBase(sScriptType, sCodeType, sScriptName) & CommentCodes(sScript)
                     End If
 
                     If m_TargetLangType = 3 Then
