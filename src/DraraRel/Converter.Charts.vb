@@ -11,7 +11,6 @@ Partial Public Class Converter
 
 	Private Sub ProcessChartSettings(ByRef ProjNode As XmlElement)
 
-		Dim tmpStr As String
 		Dim remove3DChart As Boolean = False
 		Dim removelist As List(Of String)
 		Dim tbllist As List(Of String)

@@ -34,7 +34,6 @@ Namespace pelleno.DraraRel
             ' Set when a Popup Calendar entry is renamed (sources below version 2) or a JSCalendar
             ' entry is already there, so the block after the pass appends no second one.
             Dim bJSCalendarExists As Boolean = False
-            Dim oNewNode As XmlElement
 
             'upgrade extensions
             If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 3 And m_TargetPrdType = TargetProductType.Web Then
