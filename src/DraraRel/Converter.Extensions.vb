@@ -1,12 +1,8 @@
 Option Compare Text
 
-#Region "Imports"
-
 Imports System.IO
 Imports System.Xml
 Imports Newtonsoft.Json
-
-#End Region
 
 Namespace pelleno.DraraRel
 
