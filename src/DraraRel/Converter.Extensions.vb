@@ -272,8 +272,8 @@ Namespace pelleno.DraraRel
                         ' ExtProject still writes 0. When an ExtProject exists but lacks the
                         ' attribute, GetAttribute gives an empty string instead. When several
                         ' ExtProject children exist, the last one read wins.
-                        Dim sValue1 = "", sLocaljQueryFiles As String = "0"
-                        sValue1 = CType(oChildNode, XmlElement).GetAttribute("Enabled")
+                        Dim sEnabled = "", sLocaljQueryFiles As String = "0"
+                        sEnabled = CType(oChildNode, XmlElement).GetAttribute("Enabled")
                         If sExtName = "jQuery Library" Then
                             For Each oSubNode As XmlNode In oChildNode.ChildNodes
                                 If oSubNode.Name.ToLower = "extproject" Then
@@ -286,7 +286,7 @@ Namespace pelleno.DraraRel
                             ' Library entry is converted and the loop stops right after the list
                             ' changes.
                             oNode.RemoveChild(oChildNode)
-                            oNode.SetAttribute("UsejQuery", sValue1)
+                            oNode.SetAttribute("UsejQuery", sEnabled)
                             oNode.SetAttribute("LocaljQueryFiles", sLocaljQueryFiles)
                             Exit For
                         End If
