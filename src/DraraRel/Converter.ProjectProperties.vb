@@ -74,9 +74,9 @@ Namespace pelleno.DraraRel
             Const PROPERTIES As String = "Properties"
             ' This XPath child name is case-sensitive, unlike the other helpers, which lowercase
             ' the name. A child called "properties" is therefore skipped here.
-            Dim nodeList As XmlNode = ProjNode.SelectSingleNode(PROPERTIES)
-            If nodeList IsNot Nothing Then
-                Dim strProperties As String = DirectCast(nodeList.FirstChild, XmlCDataSection).Data
+            Dim propertiesNode As XmlNode = ProjNode.SelectSingleNode(PROPERTIES)
+            If propertiesNode IsNot Nothing Then
+                Dim strProperties As String = DirectCast(propertiesNode.FirstChild, XmlCDataSection).Data
                 Dim propertyList As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(strProperties)
                 Dim removeProperties As New List(Of String)
                 For Each p In propertyList
@@ -86,11 +86,11 @@ Namespace pelleno.DraraRel
                         ' The leading slash evaluates the path from the root of the document that
                         ' owns each theme node. Either node therefore stands for its whole
                         ' document, whose root element must be theme.
-                        Dim nodes As XmlNode = ThemeNode.SelectSingleNode("/theme/style[@id='" & p.Id & "']")
-                        Dim nodes2 As XmlNode = ThemeNode2.SelectSingleNode("/theme/style[@id='" & p.Id & "']")
+                        Dim styleNode As XmlNode = ThemeNode.SelectSingleNode("/theme/style[@id='" & p.Id & "']")
+                        Dim styleNode2 As XmlNode = ThemeNode2.SelectSingleNode("/theme/style[@id='" & p.Id & "']")
                         ' A property is kept if at least one of the two themes has the style. For
                         ' example, "ThemeColor" is removed only when both lookups return Nothing.
-                        If nodes Is Nothing AndAlso nodes2 Is Nothing Then
+                        If styleNode Is Nothing AndAlso styleNode2 Is Nothing Then
                             removeProperties.Add(p.Id)
                         End If
                     End If
@@ -103,7 +103,7 @@ Namespace pelleno.DraraRel
                 Next
                 ' The list is written back even when nothing was removed, which can normalize the
                 ' JSON text.
-                DirectCast(nodeList.FirstChild, XmlCDataSection).Data = JsonConvert.SerializeObject(propertyList)
+                DirectCast(propertiesNode.FirstChild, XmlCDataSection).Data = JsonConvert.SerializeObject(propertyList)
             End If
         End Sub
 
@@ -146,17 +146,17 @@ Namespace pelleno.DraraRel
                 ProjNode.RemoveAttribute(Name)
             End If
             ' Only the first Properties child, matched case-sensitively, is used for writing.
-            Dim nodeList As XmlNode = ProjNode.SelectSingleNode("Properties")
-            If nodeList Is Nothing Then
-                nodeList = ProjNode.OwnerDocument.CreateNode(XmlNodeType.Element, "Properties", "")
+            Dim propertiesNode As XmlNode = ProjNode.SelectSingleNode("Properties")
+            If propertiesNode Is Nothing Then
+                propertiesNode = ProjNode.OwnerDocument.CreateNode(XmlNodeType.Element, "Properties", "")
                 Dim props As New List(Of AGProperty)
                 ' The new element is seeded with a CDATA section holding the serialized empty
                 ' list. This guarantees the read below finds a CDATA first child.
                 Dim cData As XmlCDataSection = ProjNode.OwnerDocument.CreateCDataSection(JsonConvert.SerializeObject(props))
-                nodeList.AppendChild(cData)
-                ProjNode.AppendChild(nodeList)
+                propertiesNode.AppendChild(cData)
+                ProjNode.AppendChild(propertiesNode)
             End If
-            Dim strProperties As String = DirectCast(nodeList.FirstChild, XmlCDataSection).Data
+            Dim strProperties As String = DirectCast(propertiesNode.FirstChild, XmlCDataSection).Data
             Dim list As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(strProperties)
             Dim prop As AGProperty = list.Find(Function(p) p.Id = Name)
             If prop IsNot Nothing Then
@@ -170,7 +170,7 @@ Namespace pelleno.DraraRel
                 prop.Value = Value
                 list.Add(prop)
             End If
-            DirectCast(nodeList.FirstChild, XmlCDataSection).Data = JsonConvert.SerializeObject(list)
+            DirectCast(propertiesNode.FirstChild, XmlCDataSection).Data = JsonConvert.SerializeObject(list)
 
             ' The result is always True, so callers learn nothing from it.
             Return True
