@@ -98,8 +98,7 @@ Namespace pelleno.DraraRel
                 ' The Ids are gathered first and removed afterwards. Removing from propertyList
                 ' inside the For Each over it would throw InvalidOperationException.
                 For Each s In removeProperties
-                    Dim p = propertyList.Find(Function(x) x.Id = s)
-                    propertyList.Remove(p)
+                    propertyList.Remove(propertyList.Find(Function(x) x.Id = s))
                 Next
                 ' The list is written back even when nothing was removed, which can normalize the
                 ' JSON text.
@@ -149,10 +148,9 @@ Namespace pelleno.DraraRel
             Dim propertiesNode As XmlNode = ProjNode.SelectSingleNode("Properties")
             If propertiesNode Is Nothing Then
                 propertiesNode = ProjNode.OwnerDocument.CreateNode(XmlNodeType.Element, "Properties", "")
-                Dim props As New List(Of AGProperty)
                 ' The new element is seeded with a CDATA section holding the serialized empty
                 ' list. This guarantees the read below finds a CDATA first child.
-                Dim cData As XmlCDataSection = ProjNode.OwnerDocument.CreateCDataSection(JsonConvert.SerializeObject(props))
+                Dim cData As XmlCDataSection = ProjNode.OwnerDocument.CreateCDataSection(JsonConvert.SerializeObject(New List(Of AGProperty)))
                 propertiesNode.AppendChild(cData)
                 ProjNode.AppendChild(propertiesNode)
             End If
@@ -204,8 +202,7 @@ Namespace pelleno.DraraRel
         ''' </summary>
         Private Function GetAttByTag(Node As XmlElement, tagName As String, idName As String, id As String, valueName As String) As String
             Dim result As String = ""
-            Dim xlist As XmlNodeList = Node.SelectNodes(tagName)
-            For Each xNode As XmlNode In xlist
+            For Each xNode As XmlNode In Node.SelectNodes(tagName)
                 ' Option Compare Text makes this = ignore case. The cast requires tagName to
                 ' select only elements.
                 If DirectCast(xNode, XmlElement).GetAttribute(idName) = id Then
@@ -288,8 +285,7 @@ Namespace pelleno.DraraRel
                             ' Only the whole word is replaced, and hyphens count as boundaries.
                             ' "glyphicon glyphicon-user" becomes "fa fa-user", while "myglyphicon"
                             ' and the differently cased "Glyphicon" stay unchanged.
-                            Dim pattern As String = "\bglyphicon\b"
-                            menuIconClass = Regex.Replace(menuIconClass, pattern, "fa")
+                            menuIconClass = Regex.Replace(menuIconClass, "\bglyphicon\b", "fa")
                             DirectCast(xn, XmlElement).SetAttribute("MenuIconClass", menuIconClass)
                         End If
                     End If
