@@ -29,7 +29,7 @@ Partial Public Class Converter
                                 ' Chart nodes are collected here and removed only after the loop,
                                 ' because removing children of tblNode while enumerating its
                                 ' ChildNodes would disturb the enumeration.
-                                Dim dashboards As New List(Of XmlNode)
+                                Dim chartsToRemove As New List(Of XmlNode)
                                 For Each chartNode As XmlNode In tblNode.ChildNodes
                                     If chartNode.Name.ToLower = "chart" Then
                                         Dim strChartName As String = DirectCast(chartNode, XmlElement).GetAttribute("ChartName")
@@ -61,16 +61,16 @@ Partial Public Class Converter
                                         ' they are skipped.
                                         tblNode.AppendChild(dbItem)
 
-                                        'Add to Dashboard List
-                                        dashboards.Add(chartNode)
+                                        'Add to the list of charts to remove
+                                        chartsToRemove.Add(chartNode)
                                     End If
                                 Next
                                 'Now Remove all the orignal chart nodes
-                                For Each dashboard As XmlNode In dashboards
+                                For Each chartToRemove As XmlNode In chartsToRemove
                                     ' Removal happens only once the enumeration above has
                                     ' finished, leaving only DashboardItem elements in place of
                                     ' the charts.
-                                    tblNode.RemoveChild(dashboard)
+                                    tblNode.RemoveChild(chartToRemove)
                                 Next
                             Else
                                 ' Tables that are not dashboards keep their chart elements; only
