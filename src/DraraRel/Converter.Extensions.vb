@@ -1,12 +1,8 @@
 Option Compare Text
 
-#Region "Imports"
-
 Imports System.IO
 Imports System.Xml
 Imports Newtonsoft.Json
-
-#End Region
 
 Namespace pelleno.DraraRel
 
@@ -34,7 +30,6 @@ Namespace pelleno.DraraRel
             ' Set when a Popup Calendar entry is renamed (sources below version 2) or a JSCalendar
             ' entry is already there, so the block after the pass appends no second one.
             Dim bJSCalendarExists As Boolean = False
-            Dim oNewNode As XmlElement
 
             'upgrade extensions
             If m_AllowUpgrade And m_UpgradeRequired And m_SourceIntVer < 3 And m_TargetPrdType = TargetProductType.Web Then
@@ -277,8 +272,8 @@ Namespace pelleno.DraraRel
                         ' ExtProject still writes 0. When an ExtProject exists but lacks the
                         ' attribute, GetAttribute gives an empty string instead. When several
                         ' ExtProject children exist, the last one read wins.
-                        Dim sValue1 = "", sLocaljQueryFiles As String = "0"
-                        sValue1 = CType(oChildNode, XmlElement).GetAttribute("Enabled")
+                        Dim sEnabled = "", sLocaljQueryFiles As String = "0"
+                        sEnabled = CType(oChildNode, XmlElement).GetAttribute("Enabled")
                         If sExtName = "jQuery Library" Then
                             For Each oSubNode As XmlNode In oChildNode.ChildNodes
                                 If oSubNode.Name.ToLower = "extproject" Then
@@ -291,7 +286,7 @@ Namespace pelleno.DraraRel
                             ' Library entry is converted and the loop stops right after the list
                             ' changes.
                             oNode.RemoveChild(oChildNode)
-                            oNode.SetAttribute("UsejQuery", sValue1)
+                            oNode.SetAttribute("UsejQuery", sEnabled)
                             oNode.SetAttribute("LocaljQueryFiles", sLocaljQueryFiles)
                             Exit For
                         End If
