@@ -5,8 +5,6 @@ Imports System.IO
 Imports System.Text.Encoding
 Imports System.Xml
 Imports System.Windows.Forms
-Imports ewconvert.mg_utilities
-Imports ewconvert.mg_convutilities
 
 Namespace pelleno.DraraRel
 Partial Public Class Converter
