@@ -8,7 +8,6 @@ Imports System.Windows.Forms
 
 Namespace pelleno.DraraRel
 Partial Public Class Converter
-    ' variable to hold version information
 
     ''' <summary>
     ''' Lower-cases first, so both the matches and the whole result are lower case, e.g. "ChangePwd"
