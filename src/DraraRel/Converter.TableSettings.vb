@@ -136,8 +136,7 @@ Partial Public Class Converter
         Dim projId As String = ProjNode.GetAttribute("ProjID")
         ' Missing or blank IDs get a new GUID in "B" format, i.e. wrapped in braces.
         If String.IsNullOrEmpty(projId) Then
-            Dim newGuid As Guid = Guid.NewGuid()
-            ProjNode.SetAttribute("ProjID", newGuid.ToString("B"))
+            ProjNode.SetAttribute("ProjID", Guid.NewGuid().ToString("B"))
         End If
         ' AppRelatedProject is read as a file path and loaded directly, so a relative path
         ' resolves against the process's current directory.
