@@ -156,8 +156,8 @@ Partial Public Class Converter
                         ' The related file is overwritten as UTF-8 only when it lacked an ID, so
                         ' that the ID written into this project's menus stays stable across later
                         ' runs.
-                        Using logWriter As StreamWriter = New StreamWriter(relatedProjectFile, False, UTF8)
-                            xmlDoc.Save(logWriter)
+                        Using projectWriter As StreamWriter = New StreamWriter(relatedProjectFile, False, UTF8)
+                            xmlDoc.Save(projectWriter)
                         End Using
                     End If
                     If Not String.IsNullOrEmpty(projId) Then
