@@ -367,16 +367,16 @@ Partial Public Class Converter
                 If dbnode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbnode.ChildNodes
                         If tblNode.Name.ToLower() = "table" Then
-                            Dim tmpstr As String = CType(tblNode, XmlElement).GetAttribute("TblGridAdd")
-                            If tmpstr <> "1" Then
-                                tmpstr = "0"
+                            Dim detailAdd As String = CType(tblNode, XmlElement).GetAttribute("TblGridAdd")
+                            If detailAdd <> "1" Then
+                                detailAdd = "0"
                             End If
-                            Dim tmpstr2 As String = CType(tblNode, XmlElement).GetAttribute("TblGridEdit")
-                            If tmpstr2 <> "1" Then
-                                tmpstr2 = "0"
+                            Dim detailEdit As String = CType(tblNode, XmlElement).GetAttribute("TblGridEdit")
+                            If detailEdit <> "1" Then
+                                detailEdit = "0"
                             End If
-                            CType(tblNode, XmlElement).SetAttribute("TblDetailAdd", tmpstr)
-                            CType(tblNode, XmlElement).SetAttribute("TblDetailEdit", tmpstr2)
+                            CType(tblNode, XmlElement).SetAttribute("TblDetailAdd", detailAdd)
+                            CType(tblNode, XmlElement).SetAttribute("TblDetailEdit", detailEdit)
                         End If
                     Next
                 End If
