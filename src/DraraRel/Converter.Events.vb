@@ -29,8 +29,8 @@ Partial Public Class Converter
             Dim cslist As XmlNodeList = ProjNode.SelectNodes("CustomScript")
             ' The matches are copied into a List before the loop, so the removals below never run
             ' against the collection being iterated.
-            For Each customXmlNode1 As XmlNode In cslist.Cast(Of XmlNode)().ToList()
-                ProjNode.RemoveChild(customXmlNode1)
+            For Each scriptNode As XmlNode In cslist.Cast(Of XmlNode)().ToList()
+                ProjNode.RemoveChild(scriptNode)
             Next
         End If
 
