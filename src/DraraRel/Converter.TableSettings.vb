@@ -5,12 +5,9 @@ Imports System.IO
 Imports System.Text.Encoding
 Imports System.Xml
 Imports System.Windows.Forms
-Imports ewconvert.mg_utilities
-Imports ewconvert.mg_convutilities
 
 Namespace pelleno.DraraRel
 Partial Public Class Converter
-    ' variable to hold version information
 
     ''' <summary>
     ''' Lower-cases first, so both the matches and the whole result are lower case, e.g. "ChangePwd"
@@ -139,8 +136,7 @@ Partial Public Class Converter
         Dim projId As String = ProjNode.GetAttribute("ProjID")
         ' Missing or blank IDs get a new GUID in "B" format, i.e. wrapped in braces.
         If String.IsNullOrEmpty(projId) Then
-            Dim newGuid As Guid = Guid.NewGuid()
-            ProjNode.SetAttribute("ProjID", newGuid.ToString("B"))
+            ProjNode.SetAttribute("ProjID", Guid.NewGuid().ToString("B"))
         End If
         ' AppRelatedProject is read as a file path and loaded directly, so a relative path
         ' resolves against the process's current directory.
@@ -160,8 +156,8 @@ Partial Public Class Converter
                         ' The related file is overwritten as UTF-8 only when it lacked an ID, so
                         ' that the ID written into this project's menus stays stable across later
                         ' runs.
-                        Using logWriter As StreamWriter = New StreamWriter(relatedProjectFile, False, UTF8)
-                            xmlDoc.Save(logWriter)
+                        Using projectWriter As StreamWriter = New StreamWriter(relatedProjectFile, False, UTF8)
+                            xmlDoc.Save(projectWriter)
                         End Using
                     End If
                     If Not String.IsNullOrEmpty(projId) Then
@@ -371,16 +367,16 @@ Partial Public Class Converter
                 If dbnode.Name.ToLower() = "database" Then
                     For Each tblNode As XmlNode In dbnode.ChildNodes
                         If tblNode.Name.ToLower() = "table" Then
-                            Dim tmpstr As String = CType(tblNode, XmlElement).GetAttribute("TblGridAdd")
-                            If tmpstr <> "1" Then
-                                tmpstr = "0"
+                            Dim detailAdd As String = CType(tblNode, XmlElement).GetAttribute("TblGridAdd")
+                            If detailAdd <> "1" Then
+                                detailAdd = "0"
                             End If
-                            Dim tmpstr2 As String = CType(tblNode, XmlElement).GetAttribute("TblGridEdit")
-                            If tmpstr2 <> "1" Then
-                                tmpstr2 = "0"
+                            Dim detailEdit As String = CType(tblNode, XmlElement).GetAttribute("TblGridEdit")
+                            If detailEdit <> "1" Then
+                                detailEdit = "0"
                             End If
-                            CType(tblNode, XmlElement).SetAttribute("TblDetailAdd", tmpstr)
-                            CType(tblNode, XmlElement).SetAttribute("TblDetailEdit", tmpstr2)
+                            CType(tblNode, XmlElement).SetAttribute("TblDetailAdd", detailAdd)
+                            CType(tblNode, XmlElement).SetAttribute("TblDetailEdit", detailEdit)
                         End If
                     Next
                 End If
