@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports Microsoft.Win32
 Imports System.Text.RegularExpressions
-Imports ewshared
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
