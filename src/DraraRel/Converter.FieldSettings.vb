@@ -9,14 +9,6 @@ Imports Newtonsoft.Json.Linq
 Namespace pelleno.DraraRel
 Partial Public Class Converter
 
-#Region "Instance Variables"
-    ' variable to store the currently opened project xml
-
-    'Variables used for keeping track of the SourceProduct being converted, and the
-    'targetProduct and its type, and whether upgrading or not...
-
-#End Region
-
     ''' <summary>
     ''' Rewrites the project element in place for the upgrade from m_SourceIntVer to m_TargetIntVer.
     ''' Project-level attributes come first, then table-level attributes for each Database/Table
