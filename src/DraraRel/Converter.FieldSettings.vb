@@ -33,7 +33,6 @@ Partial Public Class Converter
         Dim sFilter As String
         Dim sSort As String
         Dim sDateFormat As String
-        Dim sDateFormats As String()
         Dim sValidate As String
         Dim sViewTemplate As String
         Dim sEditTemplate As String
@@ -204,7 +203,6 @@ Partial Public Class Converter
                                         ' field without FldDtFormat matches an empty project
                                         ' default and gets "0".
                                         sDateFormat = CType(FldChildNode, XmlElement).GetAttribute("FldDtFormat")
-                                        sDateFormats = {"9", "10", "11", "15", "16", "17"}
                                         If sDateFormat = DateSettings Then
                                             CType(FldChildNode, XmlElement).SetAttribute("FldDtFormat", "0")
                                         ElseIf (DateSettings = "5" And sDateFormat = "9") Or (DateSettings = "6" And sDateFormat = "10") Or _
@@ -406,7 +404,6 @@ Partial Public Class Converter
 
                                                     Dim extPath = Path.Combine(extensionsFolder, installedExtName, installedExtName & ".xml")
 
-                                                    Dim extNodeValue = ""
                                                     'Getting the default settings options value from the extension XML
                                                     If File.Exists(extPath) Then
                                                         Dim extDoc = New XmlDocument()
