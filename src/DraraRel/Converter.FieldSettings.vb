@@ -19,15 +19,15 @@ Partial Public Class Converter
     ''' new CustomScript elements are created from it and appended to ProjNode.
     ''' </summary>
     Private Sub ProcessFieldSettings(ByRef ProjNode As XmlElement)
-        Dim PageNo As String
+        Dim TblLoaded As String
         Dim FldName As String
         Dim DefValue As String
         Dim FldTagValues As String
-        Dim FldTagId As String
+        Dim TblName As String
         Dim FldTagValue As String
-        Dim TagTuple As String
+        Dim FldTagCaption As String
         Dim TagArray As String()
-        Dim tptvArray As String()
+        Dim TagParts As String()
         Dim i As Integer
         Dim VirtualLookup As String
         Dim sFilter As String
@@ -80,14 +80,13 @@ Partial Public Class Converter
             If (ChildNode.Name.ToLower = "database") Then
                 For Each DbChildNode As XmlNode In ChildNode.ChildNodes
                     If (DbChildNode.Name.ToLower = "table") Then
-                        ' PageNo holds TblLoaded here, and FldTagId holds the table's TblName.
-                        ' FldTagId later serves as the table key when CustomScript entries are
+                        ' TblName later serves as the table key when CustomScript entries are
                         ' built or matched. Tables without TblLoaded "1" are skipped entirely,
                         ' fields included.
-                        PageNo = CType(DbChildNode, XmlElement).GetAttribute("TblLoaded")
-                        FldTagId = CType(DbChildNode, XmlElement).GetAttribute("TblName")
+                        TblLoaded = CType(DbChildNode, XmlElement).GetAttribute("TblLoaded")
+                        TblName = CType(DbChildNode, XmlElement).GetAttribute("TblName")
                         'if table is opted for code gen then convert the field settings
-                        If (PageNo = "1") Then
+                        If (TblLoaded = "1") Then
                             ' Table-level version 10 step. TblFilter is converted for both ASPX
                             ' and ASRX targets, while the two return page attributes are converted
                             ' for ASPX only. Empty attributes are left untouched, so missing ones
@@ -138,20 +137,20 @@ Partial Public Class Converter
                                             If FldTagValues.EndsWith("|") Then FldTagValues = FldTagValues.Substring(0, FldTagValues.Length - 1)
                                             TagArray = FldTagValues.Split(CType("|", Char))
                                             For i = 0 To TagArray.GetUpperBound(0)
-                                                tptvArray = TagArray(i).Split(CType(",", Char))
-                                                FldTagValue = RemoveQuote(tptvArray(0))
-                                                If tptvArray.GetUpperBound(0) >= 1 Then
-                                                    TagTuple = RemoveQuote(tptvArray(1))
+                                                TagParts = TagArray(i).Split(CType(",", Char))
+                                                FldTagValue = RemoveQuote(TagParts(0))
+                                                If TagParts.GetUpperBound(0) >= 1 Then
+                                                    FldTagCaption = RemoveQuote(TagParts(1))
                                                 Else
-                                                    TagTuple = FldTagValue
+                                                    FldTagCaption = FldTagValue
                                                 End If
                                                 ' An entry whose value or caption comes back empty
                                                 ' is skipped but still uses up its index. Numbering
                                                 ' can therefore have gaps, such as entries 0 and 2
                                                 ' with no 1.
-                                                If Not String.IsNullOrEmpty(FldTagValue) And Not String.IsNullOrEmpty(TagTuple) Then
+                                                If Not String.IsNullOrEmpty(FldTagValue) And Not String.IsNullOrEmpty(FldTagCaption) Then
                                                     CType(FldChildNode, XmlElement).SetAttribute("FldTagValue" & i, FldTagValue)
-                                                    CType(FldChildNode, XmlElement).SetAttribute("FldTagCaption" & i, TagTuple)
+                                                    CType(FldChildNode, XmlElement).SetAttribute("FldTagCaption" & i, FldTagCaption)
                                                 End If
                                             Next
                                         End If
@@ -254,7 +253,7 @@ Partial Public Class Converter
                                                 SaveAttribute(ewsci, "ScriptCodeType", "Field")
                                                 SaveAttribute(ewsci, "ScriptName", "ViewTemplate")
                                                 SaveAttribute(ewsci, "ScriptCtrlID", "")
-                                                SaveAttribute(ewsci, "ScriptL1Key", FldTagId)
+                                                SaveAttribute(ewsci, "ScriptL1Key", TblName)
                                                 SaveAttribute(ewsci, "ScriptL2Key", FldName)
                                                 ' The raw template text goes in through SaveCData,
                                                 ' and the ScriptL1Key and ScriptL2Key attributes tie
@@ -478,7 +477,7 @@ Partial Public Class Converter
                                                         Dim scriptL2Key As String = CType(customScriptNode, XmlElement).GetAttribute("ScriptL2Key")
 
                                                         If scriptType = "Template" And scriptCodeType = "Field" And scriptName = "EditTemplate" _
-                                                            And scriptL1Key = FldTagId And scriptL2Key = FldName Then
+                                                            And scriptL1Key = TblName And scriptL2Key = FldName Then
                                                             ProjNode.RemoveChild(customScriptNode)
                                                         End If
                                                     Next
