@@ -49,11 +49,11 @@ Namespace pelleno.DraraRel
                 ' PHR/ASR/ASRX upgrade, PHP at 9.1 or later, and ASP at 10.1 or later. The last
                 ' two do not check m_UpgradeRequired or the internal versions.
                 Dim YUIFiles As String = ProjNode.GetAttribute("LocalYUIFiles")
-                Dim YUIjsQuery As String = ProjNode.GetAttribute("LocalYUIjQueryFiles")
+                Dim YUIjQueryFiles As String = ProjNode.GetAttribute("LocalYUIjQueryFiles")
                 ' Runs only when the combined flag is still absent, so a project that already has
                 ' it keeps it and is not merged again. For example, jQuery "0" with YUI "1" gives
                 ' "1", and two missing attributes give "0".
-                If String.IsNullOrEmpty(YUIjsQuery) Then
+                If String.IsNullOrEmpty(YUIjQueryFiles) Then
                     If jQueryFiles = "1" Or YUIFiles = "1" Then
                         ProjNode.SetAttribute("LocalYUIjQueryFiles", "1")
                     Else
@@ -170,7 +170,7 @@ Namespace pelleno.DraraRel
 
             ' This is declared once outside the loop and is filled only when the framework
             ' whitelist is needed.
-            Dim strPropNames As List(Of String)
+            Dim strFrameworks As List(Of String)
             For Each sectionNode As XmlNode In ProjNode.ChildNodes
                 If sectionNode.Name.ToLower = "properties" Then
                     ' Each properties element must have a CDATA section as its first child. Any
@@ -214,8 +214,8 @@ Namespace pelleno.DraraRel
                             If nDBCount = 0 Then
                                 matchedProp.Value = "netcoreapp2.0"
                             Else
-                                strPropNames = New List(Of String) From {"net461", "net462", "net47", "net471"}
-                                If Not strPropNames.Contains(Convert.ToString(matchedProp.Value)) Then
+                                strFrameworks = New List(Of String) From {"net461", "net462", "net47", "net471"}
+                                If Not strFrameworks.Contains(Convert.ToString(matchedProp.Value)) Then
                                     matchedProp.Value = "net461"
                                 End If
                             End If
