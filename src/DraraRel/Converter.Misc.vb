@@ -571,8 +571,7 @@ Namespace pelleno.DraraRel
                 ' These changes apply to ASPNET V15.0 and later
                 ' To distinguish it from PHP and ASPNET, we must check if it is ASPNET V15.0
                 ' The matches are copied into a List first, so the removals do not end the walk.
-                Dim lNodes As XmlNodeList = ProjNode.SelectNodes("Locale")
-                For Each lNode As XmlNode In lNodes.Cast(Of XmlNode)().ToList()
+                For Each lNode As XmlNode In ProjNode.SelectNodes("Locale").Cast(Of XmlNode)().ToList()
                     ProjNode.RemoveChild(lNode)
                 Next
             End If
