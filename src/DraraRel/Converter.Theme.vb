@@ -175,14 +175,14 @@ Partial Public Class Converter
                 sValue &= ".xml"
             End If        
             Dim sThemeFolder as string = ""
-            Dim sThemeFileName as string = ""
+            Dim sCSSFile as string = ""
             Dim sThemeFilePath As String = ""
             ' The folder is the directory of the CSSFile registry value when that is set,
             ' otherwise the ThemeFolder value. The later bootstrap and 16.2 loads always use
             ' ThemeFolder instead.
-            sThemeFileName = LoadRegistry("General","CSSFile")
-            If Not String.IsNullOrEmpty(sThemeFileName) Then
-                sThemeFolder = System.IO.Path.GetDirectoryName(sThemeFileName)
+            sCSSFile = LoadRegistry("General","CSSFile")
+            If Not String.IsNullOrEmpty(sCSSFile) Then
+                sThemeFolder = System.IO.Path.GetDirectoryName(sCSSFile)
             Else
                 sThemeFolder = LoadRegistry("General","ThemeFolder")
             End if
