@@ -1,7 +1,6 @@
 Option Compare Text
 
 Imports System
-Imports System.Data.OleDb
 Imports System.IO
 Imports Newtonsoft.Json
 
