@@ -580,10 +580,10 @@ Convert_Failed:
                             ' document that pointed at the old id are retargeted to the new one,
                             ' before the copy is imported, so the imported tables follow it.
                             If sDBid <> sRelatedDBid Then
-                                For Each oRelatedChieldNode As XmlNode In oRelatedChildNode.ChildNodes
-                                    If oRelatedChieldNode.Name.ToLower = "table" Then
-                                        Dim sLinkDBID = CType(oRelatedChieldNode, XmlElement).GetAttribute("LinkDBID")
-                                        If sRelatedDBid = sLinkDBID Then CType(oRelatedChieldNode, XmlElement).SetAttribute("LinkDBID", sDBid)
+                                For Each oRelatedTableNode As XmlNode In oRelatedChildNode.ChildNodes
+                                    If oRelatedTableNode.Name.ToLower = "table" Then
+                                        Dim sLinkDBID = CType(oRelatedTableNode, XmlElement).GetAttribute("LinkDBID")
+                                        If sRelatedDBid = sLinkDBID Then CType(oRelatedTableNode, XmlElement).SetAttribute("LinkDBID", sDBid)
                                     End If
                                 Next
                             End If
@@ -601,22 +601,22 @@ Convert_Failed:
             '
             For Each oRelatedChildNode As XmlNode In oRelatedDoc.DocumentElement.ChildNodes
                 If oRelatedChildNode.Name.ToLower() = "database" Then
-                    For Each oRelatedChieldNode As XmlNode In oRelatedChildNode.ChildNodes
-                        If oRelatedChieldNode.Name.ToLower = "table" Then
-                            Dim sTblName = CType(oRelatedChieldNode, XmlElement).GetAttribute("TblName")
-                            Dim sTblType = CType(oRelatedChieldNode, XmlElement).GetAttribute("TblType")
-                            Dim sTblLoaded = CType(oRelatedChieldNode, XmlElement).GetAttribute("TblLoaded")
-                            Dim sTblGen = CType(oRelatedChieldNode, XmlElement).GetAttribute("TblGen")
-                            Dim sTblReportType = CType(oRelatedChieldNode, XmlElement).GetAttribute("TblReportType")
+                    For Each oRelatedTableNode As XmlNode In oRelatedChildNode.ChildNodes
+                        If oRelatedTableNode.Name.ToLower = "table" Then
+                            Dim sTblName = CType(oRelatedTableNode, XmlElement).GetAttribute("TblName")
+                            Dim sTblType = CType(oRelatedTableNode, XmlElement).GetAttribute("TblType")
+                            Dim sTblLoaded = CType(oRelatedTableNode, XmlElement).GetAttribute("TblLoaded")
+                            Dim sTblGen = CType(oRelatedTableNode, XmlElement).GetAttribute("TblGen")
+                            Dim sTblReportType = CType(oRelatedTableNode, XmlElement).GetAttribute("TblReportType")
                             '
                             ' Skip unloaded and generated table
                             ' Unless report table based on generated table
                             '
                             If sTblLoaded = "0" Or (sTblGen = "0" And sTblType <> "REPORT" And sTblType <> "LINKTABLE") Then
                                 Dim bSkip = True
-                                For Each oChildNote As XmlNode In oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc=" & XPathLiteral(sTblName) & "]")
-                                    Dim sChildTblType = CType(oChildNote, XmlElement).GetAttribute("TblType")
-                                    Dim sChildTblGen = CType(oChildNote, XmlElement).GetAttribute("TblGen")
+                                For Each oReportNode As XmlNode In oRelatedDoc.SelectNodes("/Project/Database/Table[@TblRptSrc=" & XPathLiteral(sTblName) & "]")
+                                    Dim sChildTblType = CType(oReportNode, XmlElement).GetAttribute("TblType")
+                                    Dim sChildTblGen = CType(oReportNode, XmlElement).GetAttribute("TblGen")
                                     If sChildTblGen = "1" And sChildTblType = "REPORT" Then
                                         bSkip = False
                                         Exit For
@@ -627,12 +627,12 @@ Convert_Failed:
                             If oNode IsNot Nothing Then
                                 ' Empty means the table is not imported because the main project
                                 ' already has an ordinary table of that name.
-                                Dim sTblNodeName = ResolveTblNode(oDoc, oRelatedChieldNode)
+                                Dim sTblNodeName = ResolveTblNode(oDoc, oRelatedTableNode)
                                 If Not String.IsNullOrEmpty(sTblNodeName) Then
                                     ' Menu items are resolved with the old and new names before
                                     ' the table is imported.
                                     ResolveMenuItem(oDoc, sTblName, sTblNodeName)
-                                    Dim oTblNode = oDoc.ImportNode(oRelatedChieldNode, True)
+                                    Dim oTblNode = oDoc.ImportNode(oRelatedTableNode, True)
                                     oNode.AppendChild(oTblNode)
                                     ' The imported copy takes the resolved name, which differs
                                     ' from the original only for a renamed report or link table.
@@ -694,10 +694,10 @@ Convert_Failed:
             ' Only Table elements directly under Database children of the save copy are examined.
             For Each oChildNode As XmlNode In oSaveDoc.DocumentElement.ChildNodes
                 If oChildNode.Name.ToLower() = "database" Then
-                    For Each oSaveChieldNode As XmlNode In oChildNode.ChildNodes
-                        If oSaveChieldNode.Name.ToLower = "table" Then
-                            Dim sTblName = CType(oSaveChieldNode, XmlElement).GetAttribute("TblName")
-                            Dim sTblGen = CType(oSaveChieldNode, XmlElement).GetAttribute("TblGen")
+                    For Each oSaveTableNode As XmlNode In oChildNode.ChildNodes
+                        If oSaveTableNode.Name.ToLower = "table" Then
+                            Dim sTblName = CType(oSaveTableNode, XmlElement).GetAttribute("TblName")
+                            Dim sTblGen = CType(oSaveTableNode, XmlElement).GetAttribute("TblGen")
                             ' Only tables generated in the save copy are candidates.
                             If sTblGen = "1" Then
                                 ' A same-named table in the converted import copy that is also
@@ -710,7 +710,7 @@ Convert_Failed:
                                     If sTblGenImport = "1" Then bSkip = True
                                 End If
                                 If bSkip Then
-                                    CType(oSaveChieldNode, XmlElement).SetAttribute("TblGen", "0")
+                                    CType(oSaveTableNode, XmlElement).SetAttribute("TblGen", "0")
                                     ' Its menu item, matched by MenuUrl equal to the table name,
                                     ' is hidden rather than removed.
                                     Dim oSaveMenuNode = oSaveDoc.SelectSingleNode("/Project/Menu[@MenuUrl=" & XPathLiteral(sTblName) & "]")
