@@ -1176,11 +1176,11 @@ Partial Public Class Converter
                         End If
                     ElseIf scripttype = "Template" Then
                         ' "(?<!{){{[:>]\s*(\w+)\s*}}" matches "{{:name}}" or "{{> name }}" not
-                        ' preceded by another "{", and hands each match to ConvertPhpTemplateFn2
+                        ' preceded by another "{", and hands each match to ConvertPhpTemplateValueFn
                         ' for its replacement. Triple-brace "{{{id}}}" is skipped: its first "{{"
                         ' is followed by "{" rather than ":" or ">", and its second is preceded by
                         ' "{".
-                        tStr = Regex.Replace(tStr, "(?<!{){{[:>]\s*(\w+)\s*}}", AddressOf ConvertPhpTemplateFn2)
+                        tStr = Regex.Replace(tStr, "(?<!{){{[:>]\s*(\w+)\s*}}", AddressOf ConvertPhpTemplateValueFn)
                     End If
 
                     ' ConvertCtrlID maps the old control ID, and the attribute is written only

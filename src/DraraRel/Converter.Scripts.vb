@@ -219,9 +219,9 @@ Partial Public Class Converter
                 sResult = Regex.Replace(sResult, "\bCurrentForm\b", "currentForm")
                 sResult = Regex.Replace(sResult, "\bCurrentSearchForm\b", "currentSearchForm")
                 sResult = Regex.Replace(sResult, "\bCurrentAdvancedSearchForm\b", "currentAdvancedSearchForm")
-                ' Each ew_ name gets a lowercase first letter through ConvertPhpClientFn2, e.g.
+                ' Each ew_ name gets a lowercase first letter through ConvertPhpMakerClientFn, e.g.
                 ' ew_ShowMessage becomes ew.showMessage.
-                sResult = Regex.Replace(sResult, "\bew_(\w+)", New MatchEvaluator(AddressOf ConvertPhpClientFn2))
+                sResult = Regex.Replace(sResult, "\bew_(\w+)", New MatchEvaluator(AddressOf ConvertPhpMakerClientFn))
                 ' The combined selector lists are replaced first, so ".btn-google, .btn-facebook"
                 ' becomes a single ".social-auth-links a" rather than two copies joined by a
                 ' comma.
@@ -237,7 +237,7 @@ Partial Public Class Converter
                 sResult = Regex.Replace(sResult, "\bOnError\b", "onError")
                 sResult = Regex.Replace(sResult, "\bCurrentPageID\b", "currentPageID")
                 sResult = Regex.Replace(sResult, "\bCurrentForm\b", "currentForm")
-                sResult = Regex.Replace(sResult, "\bewr_(\w+)", New MatchEvaluator(AddressOf ConvertPhpClientFn3))
+                sResult = Regex.Replace(sResult, "\bewr_(\w+)", New MatchEvaluator(AddressOf ConvertPhpReportMakerClientFn))
                 sResult = Regex.Replace(sResult, "\.btn-google,\s*\.btn-facebook\b", ".social-auth-links a")
                 sResult = Regex.Replace(sResult, "\.btn-facebook,\s*\.btn-google\b", ".social-auth-links a")
                 sResult = Regex.Replace(sResult, "\.btn-google\b", ".social-auth-links a")
@@ -266,7 +266,7 @@ Partial Public Class Converter
     ''' Gets its name from capture group 1. The whole match is "ew_" followed by that name, so the
     ''' Replace swaps the entire match.
     ''' </summary>
-    Private Function ConvertPhpClientFn2(m As Match) As String
+    Private Function ConvertPhpMakerClientFn(m As Match) As String
         Dim sName As String = m.Groups(1).Value
         ' \w+ guarantees at least one character, so Substring(0, 1) always succeeds. "Alert"
         ' becomes "alert".
@@ -274,7 +274,7 @@ Partial Public Class Converter
         Return m.ToString().Replace("ew_" & sName, "ew." & sNewName)
     End Function
 
-    Private Function ConvertPhpClientFn3(m As Match) As String
+    Private Function ConvertPhpReportMakerClientFn(m As Match) As String
         Dim sName As String = m.Groups(1).Value
         Dim sNewName As String = sName.Substring(0, 1).ToLowerInvariant() & sName.Substring(1)
         Return m.ToString().Replace("ewr_" & sName, "ew." & sNewName)
@@ -307,7 +307,7 @@ Partial Public Class Converter
     ''' text within the whole match, not only the captured one. For example, with group 1 "a" in the
     ''' match "a=a", both copies are wrapped.
     ''' </summary>
-    Private Function ConvertPhpTemplateFn2(m As Match) As String
+    Private Function ConvertPhpTemplateValueFn(m As Match) As String
         Dim sValue As String = m.Groups(1).Value
         Return m.ToString().Replace(sValue, " {{{dbvalue " & sValue & "}}} ")
     End Function
